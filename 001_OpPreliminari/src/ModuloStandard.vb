@@ -416,7 +416,7 @@ Module ModuloStandard
             'Scrivo l'informazione su LdSO e la uso per gestire l'interfaccia con il giusto SO Win XP o Vista o ecc.
             LdSO = SOInUso
             Return LdSO
-        Catch ex As InvalidOperationException
+        Catch ex As Exception
             Return "Emerso Errore, impossibile identificare il Sistema Operativo attualmente utilizzato: " & ex.Message
         End Try
     End Function

@@ -476,24 +476,24 @@ Partial Public Class fmOpPreliminari
                     ' object receives the real value.
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Stringa di connessione: " & "SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
 
-                    ModuloStandard.NortaliaConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
+                    ModuloStandard.RpiConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
 
                 Else
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Stringa di connessione: " & "SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=****" & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
 
-                    ModuloStandard.NortaliaConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=" & ModuloStandard.strAdoPrcPw & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
+                    ModuloStandard.RpiConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=" & ModuloStandard.strAdoPrcPw & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
 
                 End If
 
-                ModuloStandard.NortaliaConnection.Open()
+                ModuloStandard.RpiConnection.Open()
 
                 ' An empty result from EstraiTabREGEDIT stops the run, and the messages treat it
-                ' as a missing or duplicated entry. The second argument is passed already wrapped
-                ' in single quotes. sDirReport holds the Dir entry and is the base for the
+                ' as a missing or duplicated entry. The second argument is the plain re_detail
+                ' value, sent as a parameter. sDirReport holds the Dir entry and is the base for the
                 ' backups, the key file and the copied release file. DirReport holds RptDir and is
                 ' used only for the Pers report folders.
-                sDirReport = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'*'", "Dir")
+                sDirReport = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "*", "Dir")
 
                 If sDirReport = "" Then
 
@@ -510,7 +510,7 @@ Partial Public Class fmOpPreliminari
 
                 Else
 
-                    ModuloStandard.DirReport = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'*'", "RptDir")
+                    ModuloStandard.DirReport = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "*", "RptDir")
 
                     If ModuloStandard.DirReport = "" Then
 
@@ -529,7 +529,7 @@ Partial Public Class fmOpPreliminari
 
                 End If
 
-                ModuloStandard.Matricola = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'ActKey'", "Matricola")
+                ModuloStandard.Matricola = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "ActKey", "Matricola")
 
                 If ModuloStandard.Matricola = "" Then
 
@@ -547,7 +547,7 @@ Partial Public Class fmOpPreliminari
                 End If
 
                 '*************************************
-                ModuloStandard.NomeLicenziatario = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'ActKey'", "NomeLic")
+                ModuloStandard.NomeLicenziatario = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "ActKey", "NomeLic")
 
                 If ModuloStandard.NomeLicenziatario = "" Then
 
@@ -565,7 +565,7 @@ Partial Public Class fmOpPreliminari
                 End If
 
                 '*************************************
-                ModuloStandard.PIva = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'ActKey'", "PartitaIva")
+                ModuloStandard.PIva = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "ActKey", "PartitaIva")
 
                 If ModuloStandard.PIva = "" Then
 
@@ -582,12 +582,12 @@ Partial Public Class fmOpPreliminari
 
                 End If
                 '*************************************
-                ModuloStandard.CittaLicenziatario = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'ActKey'", "CittaLic")
+                ModuloStandard.CittaLicenziatario = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "ActKey", "CittaLic")
 
                 ' The Server entry decides the rest of the run. "S" runs the backup, report, table
                 ' and component steps. "N" runs only the shared steps. Anything else aborts at
                 ' 700.
-                ModuloStandard.TipoInstallazione = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'*'", "Server")
+                ModuloStandard.TipoInstallazione = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "*", "Server")
 
                 If ModuloStandard.TipoInstallazione = "" Then
 
@@ -604,7 +604,7 @@ Partial Public Class fmOpPreliminari
 
                 End If
                 '*************************************
-                ModuloStandard.AltreOpzioni = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'ActKey'", "AltreOpzioni")
+                ModuloStandard.AltreOpzioni = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "ActKey", "AltreOpzioni")
 
                 If ModuloStandard.AltreOpzioni = "" Then
 
@@ -622,7 +622,7 @@ Partial Public Class fmOpPreliminari
                 End If
 
 
-                ModuloStandard.DirAgg = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "'BUSAGG'", "BusAggDir")
+                ModuloStandard.DirAgg = EstraiTabREGEDIT(ModuloStandard.ProfiloBus, "BUSAGG", "BusAggDir")
 
                 If ModuloStandard.DirAgg = "" Then
 
@@ -658,8 +658,8 @@ Partial Public Class fmOpPreliminari
             End If
 
             ' Each later phase opens a new connection from the same parsed values.
-            ModuloStandard.NortaliaConnection.Close()
-            ModuloStandard.NortaliaConnection.Dispose()
+            ModuloStandard.RpiConnection.Close()
+            ModuloStandard.RpiConnection.Dispose()
 
             StBar.Items.Item("ToolStripStatusLabel").Text = "TEST PRESENZA MOTORE MSD2000 o SQL 2000 o SQL 2005, ATTENDERE !!!!!"
             StBar.Refresh()
@@ -671,19 +671,19 @@ Partial Public Class fmOpPreliminari
             If ModuloStandard.bAdoPrcTrustedConn Then
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Stringa di connessione: " & "SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
-                ModuloStandard.NortaliaConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
+                ModuloStandard.RpiConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
 
             Else
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Stringa di connessione: " & "SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=****" & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
-                ModuloStandard.NortaliaConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=" & ModuloStandard.strAdoPrcPw & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
+                ModuloStandard.RpiConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=" & ModuloStandard.strAdoPrcPw & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
 
             End If
 
-            ModuloStandard.NortaliaConnection.Open()
+            ModuloStandard.RpiConnection.Open()
             ModuloStandard.strSql = "SELECT @@VERSION "
 
-            ModuloStandard.Cmd = New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.NortaliaConnection)
+            ModuloStandard.Cmd = New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.RpiConnection)
             ModuloStandard.Cmd.CommandType = CommandType.Text
 
             ModuloStandard.MioAdapter = New SqlClient.SqlDataAdapter(ModuloStandard.Cmd)
@@ -715,8 +715,8 @@ Partial Public Class fmOpPreliminari
 
             ' Close after Dispose does nothing further on a SqlConnection. Each later phase builds
             ' a fresh connection from the parsed values.
-            ModuloStandard.NortaliaConnection.Dispose()
-            ModuloStandard.NortaliaConnection.Close()
+            ModuloStandard.RpiConnection.Dispose()
+            ModuloStandard.RpiConnection.Close()
 
             ' Only these two exact strings block the update. Any other text, including an empty
             ' one, lets the run continue.
@@ -1104,16 +1104,16 @@ Partial Public Class fmOpPreliminari
             If ModuloStandard.bAdoPrcTrustedConn Then
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Stringa di connessione: " & "SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
-                ModuloStandard.NortaliaConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
+                ModuloStandard.RpiConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";Trusted_Connection=Yes;DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;LANGUAGE=us_english;")
 
             Else
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Stringa di connessione: " & "SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=****" & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
-                ModuloStandard.NortaliaConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=" & ModuloStandard.strAdoPrcPw & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
+                ModuloStandard.RpiConnection = New SqlClient.SqlConnection("SERVER=" & ModuloStandard.strAdoPrcServerName & ";UID=" & ModuloStandard.strAdoPrcUser & ";PWD=" & ModuloStandard.strAdoPrcPw & ";DATABASE=" & ModuloStandard.strAdoPrcName & ";Connect Timeout=90;")
 
             End If
 
-            ModuloStandard.NortaliaConnection.Open()
+            ModuloStandard.RpiConnection.Open()
 
 
             'CONTROLLO SEMAFORI E REGISTRI E CODE
@@ -1128,7 +1128,7 @@ Partial Public Class fmOpPreliminari
 
             AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di estrazione dati dalla tabella RELEASE, query eseguita: " & ModuloStandard.strSql)
 
-            ModuloStandard.Cmd = New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.NortaliaConnection)
+            ModuloStandard.Cmd = New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.RpiConnection)
             ModuloStandard.Cmd.CommandType = CommandType.Text
 
             ModuloStandard.MioAdapter = New SqlClient.SqlDataAdapter(ModuloStandard.Cmd)
@@ -1196,7 +1196,7 @@ Partial Public Class fmOpPreliminari
 
             AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di estrazione dati dalla tabella AZIENDE, query eseguita: " & ModuloStandard.strSql)
 
-            ModuloStandard.Cmd = New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.NortaliaConnection)
+            ModuloStandard.Cmd = New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.RpiConnection)
             ModuloStandard.Cmd.CommandType = CommandType.Text
 
             ModuloStandard.MioAdapter = New SqlClient.SqlDataAdapter(ModuloStandard.Cmd)
@@ -1269,8 +1269,8 @@ Partial Public Class fmOpPreliminari
             ModuloStandard.DTS.Dispose()
 
 
-            ModuloStandard.NortaliaConnection.Close()
-            ModuloStandard.NortaliaConnection.Dispose()
+            ModuloStandard.RpiConnection.Close()
+            ModuloStandard.RpiConnection.Dispose()
 
             'STEP2 Verifico e elimino L'intera cartella contenete i Manuali sul HD e poi la ricopio dal CD
             ModuloStandard.Steps = "Passaggio 2, Copia contenuto cartella " & ModuloStandard.UnitaCD & "OpPrelim\Manuali su " & sDirReport & "\Manuali, se il direttorio esiste nel CD\DVD"
@@ -1357,9 +1357,9 @@ Partial Public Class fmOpPreliminari
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 3, Stringa di connessione: " & ModuloStandard.ListaDB(iDb).StringaConn)
                         ' Each database is opened with its own stored string, and the connection
                         ' is closed before the next one is opened.
-                        ModuloStandard.NortaliaConnection = New SqlClient.SqlConnection(ModuloStandard.ListaDB(iDb).StringaConn)
+                        ModuloStandard.RpiConnection = New SqlClient.SqlConnection(ModuloStandard.ListaDB(iDb).StringaConn)
 
-                        ModuloStandard.NortaliaConnection.Open()
+                        ModuloStandard.RpiConnection.Open()
 
                         '++++++++++++++++++++++
                         sNomemio = sDirBackup & ModuloStandard.NomeDb & "_" & Trim(Day(Now)) & Month(Now) & Year(Now) & Hour(Now) & Minute(Now) & ".BAK"
@@ -1374,7 +1374,7 @@ Partial Public Class fmOpPreliminari
 
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 3, Query Transact SQL lanciata: " & ModuloStandard.strSql)
 
-                        Dim cmdBk As New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.NortaliaConnection)
+                        Dim cmdBk As New SqlClient.SqlCommand(ModuloStandard.strSql, ModuloStandard.RpiConnection)
 
                         cmdBk.CommandType = CommandType.Text
 
@@ -1400,8 +1400,8 @@ Partial Public Class fmOpPreliminari
 
                         'STRINGA CHIUSURA RICORDARSI SEMPRE QUESTI COMANDI
 
-                        ModuloStandard.NortaliaConnection.Close()
-                        ModuloStandard.NortaliaConnection.Dispose()
+                        ModuloStandard.RpiConnection.Close()
+                        ModuloStandard.RpiConnection.Dispose()
 
                     Next
 

@@ -221,4 +221,98 @@ Partial Public Class fmOpPreliminari
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' Direction of EncryptOrDecryptFile.
+    ''' </summary>
+    Private Enum CryptoAction
+        ActionEncrypt = 1
+        ActionDecrypt = 2
+    End Enum
+
+    ''' <summary>
+    ''' Copies the command-line arguments into Parametro1..3, shows the release and fills
+    ''' ComboProfili with one "PROFILE [DisplayName] {folder}" entry per profile .CFG found in the
+    ''' install folder of each Business uninstall entry, then the two fixed entries.
+    ''' </summary>
+    Private Sub fmOpPreliminari_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim Argomenti() As String = Environment.GetCommandLineArgs()
+        If Argomenti.Length > 1 Then ModuloStandard.Parametro1 = UCase(Argomenti(1))
+        If Argomenti.Length > 2 Then ModuloStandard.Parametro2 = UCase(Argomenti(2))
+        If Argomenti.Length > 3 Then ModuloStandard.Parametro3 = UCase(Argomenti(3))
+
+        Label24.Text = "Rel. " & System.Windows.Forms.Application.ProductVersion
+
+        ComboProfili.Items.Clear()
+        For Each sChiave As String In New String() {"SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall", "SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall"}
+            Dim rkUninstall As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sChiave)
+            If rkUninstall Is Nothing Then Continue For
+            For Each sProgramma As String In rkUninstall.GetSubKeyNames()
+                Dim rkProgramma As Microsoft.Win32.RegistryKey = rkUninstall.OpenSubKey(sProgramma)
+                If rkProgramma Is Nothing Then Continue For
+                Dim sNome As String = CStr(rkProgramma.GetValue("DisplayName", ""))
+                Dim sCartella As String = CStr(rkProgramma.GetValue("InstallLocation", ""))
+                rkProgramma.Close()
+                If Not sNome.StartsWith("Business") OrElse Not Directory.Exists(sCartella) Then Continue For
+                For Each sFileCfg As String In Directory.GetFiles(sCartella)
+                    Dim sNomeFile As String = Path.GetFileName(sFileCfg)
+                    If UCase(Path.GetExtension(sNomeFile)) <> ".CFG" OrElse UCase(sNomeFile).StartsWith("DBMANAGERNET_") Then Continue For
+                    ComboProfili.Items.Add(Path.GetFileNameWithoutExtension(sNomeFile) & " [" & sNome & "] {" & sCartella & "}")
+                Next
+            Next
+            rkUninstall.Close()
+        Next
+        ComboProfili.Items.Add("(Installazione Business Cube EX-Novo [*])")
+        ComboProfili.Items.Add("(Selezione manuale file di configurazione profilo [*.CFG])")
+    End Sub
+
+    ''' <summary>
+    ''' The 256-bit key: the first 32 bytes of the SHA-512 hash of the password.
+    ''' </summary>
+    Private Function CreateKey(ByVal strPassword As String) As Byte()
+        Dim bytHash() As Byte = New SHA512Managed().ComputeHash(System.Text.Encoding.UTF8.GetBytes(strPassword))
+        Dim bytKey(31) As Byte
+        Array.Copy(bytHash, 0, bytKey, 0, 32)
+        Return bytKey
+    End Function
+
+    ''' <summary>
+    ''' The 128-bit IV: bytes 32 to 47 of the same hash.
+    ''' </summary>
+    Private Function CreateIV(ByVal strPassword As String) As Byte()
+        Dim bytHash() As Byte = New SHA512Managed().ComputeHash(System.Text.Encoding.UTF8.GetBytes(strPassword))
+        Dim bytIV(15) As Byte
+        Array.Copy(bytHash, 32, bytIV, 0, 16)
+        Return bytIV
+    End Function
+
+    ''' <summary>
+    ''' Streams strInputFile through AES (Rijndael, CBC, PKCS7) into strOutputFile, encrypting or
+    ''' decrypting as Direction says. An existing output file is overwritten.
+    ''' </summary>
+    Private Sub EncryptOrDecryptFile(ByVal strInputFile As String, ByVal strOutputFile As String, ByVal bytKey() As Byte, ByVal bytIV() As Byte, ByVal Direction As CryptoAction)
+        Dim bytBuffer(4095) As Byte
+        Dim intLetti As Integer
+        Dim cspRijndael As New RijndaelManaged
+        Dim csCryptoStream As CryptoStream = Nothing
+        fsInput = New FileStream(strInputFile, FileMode.Open, FileAccess.Read)
+        fsOutput = New FileStream(strOutputFile, FileMode.Create, FileAccess.Write)
+        Try
+            If Direction = CryptoAction.ActionEncrypt Then
+                csCryptoStream = New CryptoStream(fsOutput, cspRijndael.CreateEncryptor(bytKey, bytIV), CryptoStreamMode.Write)
+            Else
+                csCryptoStream = New CryptoStream(fsOutput, cspRijndael.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Write)
+            End If
+            intLetti = fsInput.Read(bytBuffer, 0, bytBuffer.Length)
+            While intLetti > 0
+                csCryptoStream.Write(bytBuffer, 0, intLetti)
+                intLetti = fsInput.Read(bytBuffer, 0, bytBuffer.Length)
+            End While
+            csCryptoStream.FlushFinalBlock()
+        Finally
+            If csCryptoStream IsNot Nothing Then csCryptoStream.Close()
+            fsOutput.Close()
+            fsInput.Close()
+        End Try
+    End Sub
+
 End Class
