@@ -103,9 +103,9 @@ Partial Public Class fmOpPreliminari
                         ' The name must start with BUSCUBE and end with SETUP.EXE, compared in
                         ' upper case. If several files match, the last one returned by GetFiles is
                         ' used.
-                        If UCase(Mid(Fileprofilo.ToString, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 9)) = "SETUP.EXE" Then
+                        If UCase(Mid(Fileprofilo.Name, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 9)) = "SETUP.EXE" Then
 
-                            Sourcefile = Trim(Mid(Application.StartupPath, 1, Len(Application.StartupPath) - 8)) & "Business\" & Fileprofilo.ToString
+                            Sourcefile = Trim(Mid(Application.StartupPath, 1, Len(Application.StartupPath) - 8)) & "Business\" & Fileprofilo.Name
 
                         End If
 
@@ -1561,17 +1561,17 @@ Partial Public Class fmOpPreliminari
                 ' This applies to any DBManagerNET_*.CFG in the profile folder, on client and
                 ' server alike. A .ini of the same name is deleted first because Rename fails when
                 ' the target exists. Example: DBManagerNET_ARC.CFG becomes DBManagerNET_ARC.ini.
-                If UCase(Mid(Fileprofilo.ToString, 1, 13)) = "DBMANAGERNET_" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 4)) = ".CFG" Then
+                If UCase(Mid(Fileprofilo.Name, 1, 13)) = "DBMANAGERNET_" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 4)) = ".CFG" Then
 
-                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 7, rilevato file " & Fileprofilo.ToString & " da rinominare, tento la rinomina in " & sDirScript & "\" & Mid(Fileprofilo.ToString, 1, Len(Fileprofilo.ToString) - 4) & ".ini")
+                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 7, rilevato file " & Fileprofilo.Name & " da rinominare, tento la rinomina in " & sDirScript & "\" & Mid(Fileprofilo.Name, 1, Len(Fileprofilo.Name) - 4) & ".ini")
 
-                    If System.IO.File.Exists(sDirScript & "\" & Mid(Fileprofilo.ToString, 1, Len(Fileprofilo.ToString) - 4) & ".ini") = True Then
+                    If System.IO.File.Exists(sDirScript & "\" & Mid(Fileprofilo.Name, 1, Len(Fileprofilo.Name) - 4) & ".ini") = True Then
 
-                        Kill(sDirScript & "\" & Mid(Fileprofilo.ToString, 1, Len(Fileprofilo.ToString) - 4) & ".ini")
+                        Kill(sDirScript & "\" & Mid(Fileprofilo.Name, 1, Len(Fileprofilo.Name) - 4) & ".ini")
 
                     End If
 
-                    Rename(sDirScript & "\" & Fileprofilo.ToString, sDirScript & "\" & Mid(Fileprofilo.ToString, 1, Len(Fileprofilo.ToString) - 4) & ".ini")
+                    Rename(sDirScript & "\" & Fileprofilo.Name, sDirScript & "\" & Mid(Fileprofilo.Name, 1, Len(Fileprofilo.Name) - 4) & ".ini")
 
                 End If
 
@@ -1654,68 +1654,68 @@ Partial Public Class fmOpPreliminari
                         afiprofilo = drprofilo.GetFiles()
                         For Each Fileprofilo In afiprofilo
 
-                            AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, sto processando il file personalizzato : " & Fileprofilo.ToString)
-                            StBar.Items.Item("ToolStripStatusLabel").Text = "Passaggio 9, sto processando il file personalizzato : " & Fileprofilo.ToString & ", ATTENDERE!!!!"
+                            AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, sto processando il file personalizzato : " & Fileprofilo.Name)
+                            StBar.Items.Item("ToolStripStatusLabel").Text = "Passaggio 9, sto processando il file personalizzato : " & Fileprofilo.Name & ", ATTENDERE!!!!"
                             StBar.Refresh()
                             System.Windows.Forms.Application.DoEvents()
 
                             'MODULI 
 
-                            If UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 6)) = ".MODXP" Or UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 6)) = ".MODXV" Then
+                            If UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 6)) = ".MODXP" Or UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 6)) = ".MODXV" Then
 
-                                If Dir(sDirScript & "\" & Fileprofilo.ToString, FileAttribute.Normal) <> "" Then
+                                If Dir(sDirScript & "\" & Fileprofilo.Name, FileAttribute.Normal) <> "" Then
 
-                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & sDirScript & "\" & Fileprofilo.ToString)
+                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & sDirScript & "\" & Fileprofilo.Name)
 
-                                    Rename(sDirScript & "\" & Fileprofilo.ToString, sDirScript & "\" & Fileprofilo.ToString & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
-
-                                End If
-
-                                'Copio l'eventuale Personalizzazione MODULO 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & sDirScript & "\" & Fileprofilo.ToString)
-                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.ToString, sDirScript & "\" & Fileprofilo.ToString)
-
-                                If Dir(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString, FileAttribute.Normal) <> "" Then
-
-                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString)
-
-                                    Rename(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
+                                    Rename(sDirScript & "\" & Fileprofilo.Name, sDirScript & "\" & Fileprofilo.Name & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
 
                                 End If
 
                                 'Copio l'eventuale Personalizzazione MODULO 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString)
-                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.ToString, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString)
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & sDirScript & "\" & Fileprofilo.Name)
+                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.Name, sDirScript & "\" & Fileprofilo.Name)
+
+                                If Dir(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name, FileAttribute.Normal) <> "" Then
+
+                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name)
+
+                                    Rename(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
+
+                                End If
+
+                                'Copio l'eventuale Personalizzazione MODULO 
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name)
+                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.Name, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name)
 
                                 'Copio l'eventuale Personalizzazione SCRIPT
-                            ElseIf UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 4)) = ".INI" Or UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 4)) = ".NTS" Then
+                            ElseIf UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 4)) = ".INI" Or UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 4)) = ".NTS" Then
 
-                                If Dir(sDirReport & "\SCRIPT\" & Fileprofilo.ToString, FileAttribute.Normal) <> "" Then
+                                If Dir(sDirReport & "\SCRIPT\" & Fileprofilo.Name, FileAttribute.Normal) <> "" Then
 
-                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & sDirReport & "\SCRIPT\" & Fileprofilo.ToString)
+                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & sDirReport & "\SCRIPT\" & Fileprofilo.Name)
 
-                                    Rename(sDirReport & "\SCRIPT\" & Fileprofilo.ToString, sDirReport & "\SCRIPT\" & Fileprofilo.ToString & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
+                                    Rename(sDirReport & "\SCRIPT\" & Fileprofilo.Name, sDirReport & "\SCRIPT\" & Fileprofilo.Name & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
 
                                 End If
 
                                 'Copio l'eventuale Personalizzazione di script
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & sDirReport & "\SCRIPT\" & Fileprofilo.ToString)
-                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.ToString, sDirReport & "\SCRIPT\" & Fileprofilo.ToString)
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & sDirReport & "\SCRIPT\" & Fileprofilo.Name)
+                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.Name, sDirReport & "\SCRIPT\" & Fileprofilo.Name)
 
                                 'copio eventuali componenti Personalizzati per il USERGAMMA
-                            ElseIf UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 4)) = ".DLL" Or UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 4)) = ".PDB" Then
+                            ElseIf UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 4)) = ".DLL" Or UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 4)) = ".PDB" Then
 
-                                If Dir(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString, FileAttribute.Normal) <> "" Then
+                                If Dir(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name, FileAttribute.Normal) <> "" Then
 
-                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString)
+                                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, Stò rinominando il file : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name)
 
-                                    Rename(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
+                                    Rename(ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
 
                                 End If
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString)
-                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.ToString, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.ToString)
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 9, copio il file Personalizzato su disco locale : " & ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name)
+                                FileCopy(ModuloStandard.UnitaCD & "OpPrelim\AggPers\" & ModuloStandard.Matricola & "\" & Fileprofilo.Name, ModuloStandard.DirAgg & "\PERS\" & Fileprofilo.Name)
 
                             End If
 
@@ -1792,18 +1792,18 @@ Partial Public Class fmOpPreliminari
                         afiprofilo = drprofilo.GetFiles()
                         For Each Fileprofilo In afiprofilo
 
-                            If UCase(Mid(Fileprofilo.ToString, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 9)) = "SETUP.EXE" Then
+                            If UCase(Mid(Fileprofilo.Name, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 9)) = "SETUP.EXE" Then
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.ToString & " da utilizzare per il lancio del Setup")
-                                Sourcefile = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.ToString
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup")
+                                Sourcefile = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
 
                             End If
 
-                            If UCase(Fileprofilo.ToString) = "BUSSETUP.INI" Then
+                            If UCase(Fileprofilo.Name) = "BUSSETUP.INI" Then
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.ToString & " da utilizzare per il lancio del Setup")
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup")
                                 ' NomeLicenziatario holds the path of BUSSETUP.INI from here on.
-                                NomeLicenziatario = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.ToString
+                                NomeLicenziatario = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
 
                             End If
 
@@ -1835,17 +1835,17 @@ Partial Public Class fmOpPreliminari
                         afiprofilo = drprofilo.GetFiles()
                         For Each Fileprofilo In afiprofilo
 
-                            If UCase(Mid(Fileprofilo.ToString, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 9)) = "SETUP.EXE" Then
+                            If UCase(Mid(Fileprofilo.Name, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 9)) = "SETUP.EXE" Then
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.ToString & " da utilizzare per il lancio del Setup lato Client, From Directory: " & ModuloStandard.DirAgg & "\SETUP")
-                                Sourcefile = ModuloStandard.DirAgg & "\SETUP\" & Fileprofilo.ToString
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup lato Client, From Directory: " & ModuloStandard.DirAgg & "\SETUP")
+                                Sourcefile = ModuloStandard.DirAgg & "\SETUP\" & Fileprofilo.Name
 
                             End If
 
-                            If UCase(Fileprofilo.ToString) = "BUSSETUP.INI" Then
+                            If UCase(Fileprofilo.Name) = "BUSSETUP.INI" Then
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.ToString & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.DirAgg & "\SETUP")
-                                NomeLicenziatario = ModuloStandard.DirAgg & "\SETUP\" & Fileprofilo.ToString
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.DirAgg & "\SETUP")
+                                NomeLicenziatario = ModuloStandard.DirAgg & "\SETUP\" & Fileprofilo.Name
 
                             End If
 
@@ -1859,17 +1859,17 @@ Partial Public Class fmOpPreliminari
                         afiprofilo = drprofilo.GetFiles()
                         For Each Fileprofilo In afiprofilo
 
-                            If UCase(Mid(Fileprofilo.ToString, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.ToString, 9)) = "SETUP.EXE" Then
+                            If UCase(Mid(Fileprofilo.Name, 1, 7)) = "BUSCUBE" And UCase(Microsoft.VisualBasic.Right(Fileprofilo.Name, 9)) = "SETUP.EXE" Then
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.ToString & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.UnitaCD & "Business")
-                                Sourcefile = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.ToString
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.UnitaCD & "Business")
+                                Sourcefile = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
 
                             End If
 
-                            If UCase(Fileprofilo.ToString) = "BUSSETUP.INI" Then
+                            If UCase(Fileprofilo.Name) = "BUSSETUP.INI" Then
 
-                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.ToString & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.UnitaCD & "Business")
-                                NomeLicenziatario = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.ToString
+                                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.UnitaCD & "Business")
+                                NomeLicenziatario = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
 
                             End If
 
