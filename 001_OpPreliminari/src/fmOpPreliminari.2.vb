@@ -1425,7 +1425,7 @@ Partial Public Class fmOpPreliminari
                 System.Windows.Forms.Application.DoEvents()
                 '************************************
 
-                If Dir(ModuloStandard.DirReport & "\PERS", FileAttribute.Directory) <> "" And Dir(ModuloStandard.UnitaCD & "OpPrelim\Reports\" & ModuloStandard.Matricola, FileAttribute.Directory) <> "" Then
+                If Dir(ModuloStandard.DirReport & "\Pers", FileAttribute.Directory) <> "" And Dir(ModuloStandard.UnitaCD & "OpPrelim\Reports\" & ModuloStandard.Matricola, FileAttribute.Directory) <> "" Then
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 4, rilevata presenza cartella report personalizzati su supporto di installazione, creo un backup della Cartella Reports Pers in Pers+TimeStamp")
                     My.Computer.FileSystem.RenameDirectory(ModuloStandard.DirReport & "\Pers", "Pers_V" & x & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)

@@ -101,8 +101,8 @@ Public NotInheritable Class Ambiente
         For Each riga As String() In {
                 New String() {"*", "*", "Dir", Cartella}, New String() {"*", "*", "RptDir", Rpt},
                 New String() {"*", "ActKey", "Matricola", Matricola}, New String() {"*", "ActKey", "NomeLic", "Vetreria Test"},
-                New String() {"*", "ActKey", "PartitaIva", "01234567890"}, New String() {Environment.UserName, "ActKey", "CittaLic", "Bologna"},
-                New String() {"*", "*", "Server", strTipo}, New String() {"*", "ActKey", "AltreOpzioni", "ABCDEFGHM.0XYZ"},
+                New String() {"*", "ActKey", "PartitaIva", "01234567890"}, New String() {"*", "ActKey", "CittaLic", "Bologna"},
+                New String() {Environment.UserName, "*", "Server", strTipo}, New String() {"*", "ActKey", "AltreOpzioni", "ABCDEFGHM.0XYZ"},
                 New String() {"*", "BUSAGG", "BusAggDir", Agg}}
             Esegui(Archivio, "INSERT INTO REGEDIT VALUES (@pc, @user, 'Business', 'PROF1', @detail, @nomprop, @valprop)",
                    "@pc", strPc, "@user", riga(0), "@detail", riga(1), "@nomprop", riga(2), "@valprop", riga(3))
@@ -130,8 +130,7 @@ Public NotInheritable Class Ambiente
     ''' <summary>The form as the program shows it, its default instance, loaded; the profile of
     ''' this folder chosen when bProfilo is set.</summary>
     Public Function Apri(Optional ByVal bProfilo As Boolean = True) As Global.OpPreliminari.fmOpPreliminari
-        Global.OpPreliminari.ModuloStandard.Parametro1 = ""
-        Global.OpPreliminari.ModuloStandard.Parametro2 = ""
+        Global.OpPreliminari.ModuloStandard.strKey = ""
         Dim frm = Global.OpPreliminari.My.MyProject.Forms.fmOpPreliminari
         frm.Show()
         Global.OpPreliminari.ModuloStandard.Parametro1 = ""
@@ -149,7 +148,7 @@ Public NotInheritable Class Ambiente
         If frm IsNot Nothing AndAlso Not frm.IsDisposed Then frm.Close()
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(ChiaveRegistro, False)
         Environment.SetEnvironmentVariable("STUB_EXIT_CODE", Nothing)
-        If Directory.Exists(Cartella) Then Directory.Delete(Cartella, True)
+        If Directory.Exists(Cartella) AndAlso Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Cartella, True)
     End Sub
 
 End Class

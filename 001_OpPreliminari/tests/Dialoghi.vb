@@ -32,7 +32,7 @@ Public NotInheritable Class Dialoghi
             Testi.Add(strTesto)
             Dim strRisposta As String = fnRisposta(strTesto)
             If strRisposta.StartsWith("=") Then
-                Controlli(frm).First(Function(c) TypeOf c Is TextBox OrElse TypeOf c Is ComboBox).Text = strRisposta.Substring(1)
+                frm.Controls.Cast(Of Control)().First(Function(c) TypeOf c Is TextBox OrElse (TypeOf c Is ComboBox AndAlso CType(c, ComboBox).DropDownStyle = ComboBoxStyle.DropDown)).Text = strRisposta.Substring(1)
                 strRisposta = ""
             End If
             Dim btn As Button = If(strRisposta = "", CType(frm.AcceptButton, Button),
