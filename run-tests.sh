@@ -36,8 +36,12 @@ export SQLSERVER_STANDIN="127.0.0.1,$port"
 
 runner="$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 fail=0
-run() { xvfb-run -a -s "-screen 0 1280x1024x24" mono "$@" -noappdomain -parallel none || fail=1; }
+out="$data/tests.log"
+run() { xvfb-run -a -s "-screen 0 1280x1024x24" mono "$@" -noappdomain -parallel none | tee -a "$out" || fail=1; }
 run 001_OpPreliminari/tests/bin/MEDIA/OpPrelim/xunit.console.exe 001_OpPreliminari/tests/bin/MEDIA/OpPrelim/OpPreliminari.Tests.dll
 run "$runner" 002_SytaVan/tests/bin/Debug/net48/BFVEBOLL.Tests.dll
 run "$runner" 003_SytaVan/tests/bin/Debug/net48/BNMGSTLIVBS.Tests.dll
+# One closing line for all test projects.
+sed -n 's/.*Total: \([0-9]*\), Errors: \([0-9]*\), Failed: \([0-9]*\), Skipped: \([0-9]*\).*/\1 \2 \3 \4/p' "$out" |
+  awk '{t+=$1; f+=$2+$3; s+=$4} END {printf "%d passed, %d failed, %d skipped\n", t-f-s, f, s}'
 exit $fail
