@@ -236,9 +236,9 @@ Partial Public Class fmOpPreliminari
     ''' </summary>
     Private Sub fmOpPreliminari_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim Argomenti() As String = Environment.GetCommandLineArgs()
-        If Argomenti.Length > 1 Then ModuloStandard.Parametro1 = UCase(Argomenti(1))
-        If Argomenti.Length > 2 Then ModuloStandard.Parametro2 = UCase(Argomenti(2))
-        If Argomenti.Length > 3 Then ModuloStandard.Parametro3 = UCase(Argomenti(3))
+        If Argomenti.Length > 1 Then ModuloStandard.Parametro1 = Argomenti(1)
+        If Argomenti.Length > 2 Then ModuloStandard.Parametro2 = Argomenti(2)
+        If Argomenti.Length > 3 Then ModuloStandard.Parametro3 = Argomenti(3)
 
         Label24.Text = "Rel. " & System.Windows.Forms.Application.ProductVersion
 

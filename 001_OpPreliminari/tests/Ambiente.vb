@@ -75,15 +75,21 @@ Public NotInheritable Class Ambiente
         Directory.CreateDirectory(Cartella)
         File.WriteAllText(strXml, "<rilasci>" &
             Rilascio("ALTRA", "KEY-ALTRA") & Rilascio(strMatricola, "KEY-123") & "</rilasci>")
+        Cifra(strXml, Media & "OpPrelim/Reports/Report23.exe", 1)
+        File.Delete(strXml)
+    End Sub
+
+    ''' <summary>The form's EncryptOrDecryptFile with the release file's key: nAzione 1 encrypts,
+    ''' 2 decrypts.</summary>
+    Public Shared Sub Cifra(ByVal strDa As String, ByVal strA As String, ByVal nAzione As Integer)
         Using frm As New Global.OpPreliminari.fmOpPreliminari
             Dim tipo As Type = frm.GetType()
             Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
             Dim chiave = tipo.GetMethod("CreateKey", flags).Invoke(frm, {"ENCRYPTION_KEY_PLACEHOLDER"})
             Dim iv = tipo.GetMethod("CreateIV", flags).Invoke(frm, {"ENCRYPTION_KEY_PLACEHOLDER"})
-            Dim azione = [Enum].ToObject(tipo.GetNestedType("CryptoAction", flags), 1)
-            tipo.GetMethod("EncryptOrDecryptFile", flags).Invoke(frm, {strXml, Media & "OpPrelim/Reports/Report23.exe", chiave, iv, azione})
+            Dim azione = [Enum].ToObject(tipo.GetNestedType("CryptoAction", flags), nAzione)
+            tipo.GetMethod("EncryptOrDecryptFile", flags).Invoke(frm, {strDa, strA, chiave, iv, azione})
         End Using
-        File.Delete(strXml)
     End Sub
 
     Private Shared Function Rilascio(ByVal strMatricola As String, ByVal strChiave As String) As String
@@ -148,7 +154,7 @@ Public NotInheritable Class Ambiente
         If frm IsNot Nothing AndAlso Not frm.IsDisposed Then frm.Close()
         Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(ChiaveRegistro, False)
         Environment.SetEnvironmentVariable("STUB_EXIT_CODE", Nothing)
-        If Directory.Exists(Cartella) AndAlso Environment.GetEnvironmentVariable("KEEP") Is Nothing Then Directory.Delete(Cartella, True)
+        If Directory.Exists(Cartella) Then Directory.Delete(Cartella, True)
     End Sub
 
 End Class

@@ -75,16 +75,9 @@ Public Class FinestraTests
     Public Sub EncryptOrDecryptFile_DecriptaCioCheHaCriptato()
         Using amb As New Ambiente(False)
             Dim strChiaro As String = Path.Combine(amb.Cartella, "chiaro.xml")
-            Dim frm As New fmOpPreliminari
-            Dim tipo As Type = GetType(fmOpPreliminari)
-            Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-            Dim chiave = tipo.GetMethod("CreateKey", flags).Invoke(frm, {"ENCRYPTION_KEY_PLACEHOLDER"})
-            Dim iv = tipo.GetMethod("CreateIV", flags).Invoke(frm, {"ENCRYPTION_KEY_PLACEHOLDER"})
-            Dim decripta = [Enum].ToObject(tipo.GetNestedType("CryptoAction", flags), 2)
-            tipo.GetMethod("EncryptOrDecryptFile", flags).Invoke(frm, {Ambiente.Media & "OpPrelim/Reports/Report23.exe", strChiaro, chiave, iv, decripta})
+            Ambiente.Cifra(Ambiente.Media & "OpPrelim/Reports/Report23.exe", strChiaro, 2)
             Assert.StartsWith("<rilasci><rilascio><rl_matric>ALTRA</rl_matric>", File.ReadAllText(strChiaro))
             Assert.NotEqual(File.ReadAllBytes(strChiaro), File.ReadAllBytes(Ambiente.Media & "OpPrelim/Reports/Report23.exe"))
-            frm.Dispose()
         End Using
     End Sub
 
