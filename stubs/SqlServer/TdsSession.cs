@@ -13,8 +13,6 @@ public sealed class TdsSession
     const byte PktSqlBatch = 0x01, PktRpc = 0x03, PktReply = 0x04, PktAttention = 0x06, PktLogin7 = 0x10, PktPrelogin = 0x12;
     const ushort DoneMore = 0x01, DoneError = 0x02, DoneCount = 0x10, DoneAttn = 0x20;
     const ushort CmdSelect = 0xC1;
-    // Latin1_General_CI_AS: LCID 1033, case, accent-insensitive flags as SQL Server sends them.
-    static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
 
     static readonly Regex BackupRx = new(@"^\s*BACKUP\s+DATABASE\s+\[(?<db>(?:[^\]]|\]\])+)\]\s+TO\s+DISK\s*=\s*N?'(?<path>(?:[^']|'')*)'",
         RegexOptions.IgnoreCase | RegexOptions.Singleline);
@@ -162,7 +160,7 @@ public sealed class TdsSession
         if (requested >= 512 && requested <= 32767) _packetSize = requested;
 
         w.EnvChange(1, _database, "master");
-        w.EnvChangeCollation(Collation);
+        w.EnvChangeCollation();
         w.EnvChange(4, _packetSize.ToString(CultureInfo.InvariantCulture), "4096");
         // LOGINACK: interface T-SQL, TDS 7.4, program name and version.
         var ack = new TokenWriter();

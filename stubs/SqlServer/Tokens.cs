@@ -9,6 +9,9 @@ public enum ColumnKind { Integer, Real, Text }
 
 public sealed class TokenWriter
 {
+    // Latin1_General_CI_AS: LCID 1033, case, accent-insensitive flags as SQL Server sends them.
+    static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
+
     readonly MemoryStream _ms = new();
 
     public int Length => (int)_ms.Length;
@@ -29,10 +32,10 @@ public sealed class TokenWriter
         Byte(0xE3); UShort((ushort)body.Length); Bytes(body.ToArray());
     }
 
-    public void EnvChangeCollation(byte[] collation)
+    public void EnvChangeCollation()
     {
-        Byte(0xE3); UShort((ushort)(3 + collation.Length));
-        Byte(7); Byte((byte)collation.Length); Bytes(collation); Byte(0);
+        Byte(0xE3); UShort((ushort)(3 + Collation.Length));
+        Byte(7); Byte((byte)Collation.Length); Bytes(Collation); Byte(0);
     }
 
     public void Error(int number, string message, byte severity)
@@ -63,7 +66,7 @@ public sealed class TokenWriter
             {
                 case ColumnKind.Integer: Byte(0x26); Byte(8); break;
                 case ColumnKind.Real: Byte(0x6D); Byte(8); break;
-                default: Byte(0xE7); UShort(plp[i] ? (ushort)0xFFFF : (ushort)8000); Bytes(new byte[] { 0x09, 0x04, 0xD0, 0x00, 0x34 }); break;
+                default: Byte(0xE7); UShort(plp[i] ? (ushort)0xFFFF : (ushort)8000); Bytes(Collation); break;
             }
             BVarChar(names[i]);
         }
