@@ -480,6 +480,7 @@ Public Class BNMGSTLIVBS
                     End If
                 Catch ex As Exception
                     oApp.MsgBoxErr("Foglio: " & myFoglio & " non recuperabile")
+                    Return False
                 End Try
 
                 ' The sigla is uppercased because it becomes part of the grid code that is
@@ -493,7 +494,7 @@ Public Class BNMGSTLIVBS
                 ' through checkFinalRow. The sheet's row count is only an upper limit.
                 For index = FIRST_ROW To oSheet.Rows.Count - 1
                     written_row = written_row + 1
-                    strErrore = CLN__STD.NTSCStr(oExcel.Range(DaNumeroALetteraExcel(2) + CStr(index)).Value).Trim
+                    strErrore = CLN__STD.NTSCStr(oSheet.Range(DaNumeroALetteraExcel(2) + CStr(index)).Value).Trim
                     ' The grid code is the sigla followed by the supplier code, uppercased. Sigla
                     ' "AB" and code "123" give "AB123".
                     Dim cod_work As String = UCase(sigla & strErrore)
@@ -508,7 +509,7 @@ Public Class BNMGSTLIVBS
                             counter = counter + 1
                         End If
                         Try
-                            strErrore = CLN__STD.NTSCStr(oExcel.Range(DaNumeroALetteraExcel(INDEX_DESC) + CStr(index)).Value).Trim
+                            strErrore = CLN__STD.NTSCStr(oSheet.Range(DaNumeroALetteraExcel(INDEX_DESC) + CStr(index)).Value).Trim
                             listNotFound.Add(UCase(cod_work + " - " + strErrore))
                         Catch ex As Exception
                             listNotFound.Add(cod_work + " - Nessuna descrizione")
@@ -569,7 +570,7 @@ Public Class BNMGSTLIVBS
                         Else
                             strSQL = strSQL + "artico.ar_desint = NULL "
                         End If
-                        strSQL = strSQL + "WHERE ar_codart = " + CStrSQL(UpDBCod(i).ToString) + ";" + vbNewLine
+                        strSQL = strSQL + "WHERE codditt = " + CStrSQL(oApp.Ditta) + " AND ar_codart = " + CStrSQL(UpDBCod(i).ToString) + ";" + vbNewLine
                     Next
                 End If
                 If listNotFound.Count > 0 Then
@@ -618,13 +619,15 @@ Public Class BNMGSTLIVBS
                 listNotFound.Clear()
                 listErr.Clear()
                 listInsert.Clear()
-                oBook.Close(False)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oBook)
+                If Not oBook Is Nothing Then
+                    oBook.Close(False)
+                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oBook)
+                End If
                 oBook = Nothing
                 oExcel.Quit()
                 System.Runtime.InteropServices.Marshal.ReleaseComObject(oExcel)
                 oExcel = Nothing
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oSheet)
+                If Not oSheet Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oSheet)
                 oSheet = Nothing
             End Try
             If strSQL = " " Then

@@ -66,6 +66,8 @@ Public Class ImportazioneTests
     Public Sub Importa_ListiniSpuntatiInGrigliaEReportNonTrovati()
         frm.ckListino1.Checked = True
         frm.ckListino3.Checked = True
+        ' The workbook was saved with its NOTE sheet active: codes and descriptions still come
+        ' from CATALOGO.
         Dim dlg = Importa()
 
         Dim strData As String = New Date(2026, 12, 15).ToString()

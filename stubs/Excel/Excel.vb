@@ -24,16 +24,18 @@ Namespace Excel
             oExcel = app
         End Sub
 
-        ''' <summary>Reads every sheet of the file; the first becomes the active sheet.</summary>
+        ''' <summary>Reads every sheet of the file; the sheet it was saved with active becomes the
+        ''' active sheet.</summary>
         Public Function Open(ByVal strFile As String) As Workbook
             Dim oBook As New Workbook(strFile)
-            oExcel.ActiveSheet = oBook.Sheets(0)
+            oExcel.ActiveSheet = oBook.Attivo
             Return oBook
         End Function
     End Class
 
     Public Class Workbook
         Friend ReadOnly Sheets As New List(Of Worksheet)
+        Friend Attivo As Worksheet
 
         Friend Sub New(ByVal strFile As String)
             Dim bXls As Boolean = IO.Path.GetExtension(strFile).ToLowerInvariant() = ".xls"
@@ -47,6 +49,7 @@ Namespace Excel
                             oSheet.Righe.Add(aValori)
                         End While
                         Sheets.Add(oSheet)
+                        If rd.IsActiveSheet OrElse Attivo Is Nothing Then Attivo = oSheet
                     Loop While rd.NextResult()
                 End Using
             End Using
