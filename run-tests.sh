@@ -38,7 +38,7 @@ runner="$(dotnet nuget locals global-packages --list | sed 's/^global-packages: 
 fail=0
 out="$data/tests.log"
 run() { xvfb-run -a -s "-screen 0 1280x1024x24" mono "$@" -noappdomain -parallel none | tee -a "$out" || fail=1; }
-run 001_OpPreliminari/tests/bin/MEDIA/OpPrelim/xunit.console.exe 001_OpPreliminari/tests/bin/MEDIA/OpPrelim/OpPreliminari.Tests.dll
+run "001_OpPreliminari/tests/bin/MEDIA V23/OpPrelim/xunit.console.exe" "001_OpPreliminari/tests/bin/MEDIA V23/OpPrelim/OpPreliminari.Tests.dll"
 run "$runner" 002_SytaVan/tests/bin/Debug/net48/BFVEBOLL.Tests.dll
 run "$runner" 003_SytaVan/tests/bin/Debug/net48/BNMGSTLIVBS.Tests.dll
 # One closing line for all test projects.

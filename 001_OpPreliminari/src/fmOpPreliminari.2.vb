@@ -200,7 +200,7 @@ Partial Public Class fmOpPreliminari
 
                             ' Shell waits with no timeout (-1) until Aggiornamenti.exe exits. Its
                             ' exit code is not read and the value Shell returns is discarded.
-                            Shell(Trim(Mid(Application.StartupPath, 1, Len(Application.StartupPath) - 8)) & "AGG\Aggiornamenti.exe" & " " & myargs, AppWinStyle.MaximizedFocus, True, -1)
+                            Shell(Chr(34) & Trim(Mid(Application.StartupPath, 1, Len(Application.StartupPath) - 8)) & "AGG\Aggiornamenti.exe" & Chr(34) & " " & myargs, AppWinStyle.MaximizedFocus, True, -1)
 
                         End If
 
@@ -932,7 +932,7 @@ Partial Public Class fmOpPreliminari
                     ' record keep their earlier values. For NomeLicenziatario, PIva,
                     ' CittaLicenziatario and AltreOpzioni, that earlier value is the one read from
                     ' REGEDIT.
-                    If xnodeliMatr(i).ChildNodes.Item(0).InnerText.Trim = ModuloStandard.Matricola Then
+                    If xnodeliMatr(i).InnerText.Trim = ModuloStandard.Matricola Then
 
                         If Not xnodeliRelKey(i) Is Nothing Then
 
@@ -1256,6 +1256,8 @@ Partial Public Class fmOpPreliminari
                 ModuloStandard.Steps = "Emerso problema, verificare e ritentare."
                 StBar.Items.Item("ToolStripStatusLabel").Text = "Emerso problema, verificare e ritentare."
                 StBar.Refresh()
+
+                Exit Sub
 
             End If
 
@@ -2113,7 +2115,7 @@ Partial Public Class fmOpPreliminari
 
                         ' Shell waits with no timeout (-1) until the package exits. Its exit code
                         ' is not read.
-                        Shell(ModuloStandard.UnitaCD & "AGG\Aggiornamenti.exe " & myargs, AppWinStyle.MaximizedFocus, True, -1)
+                        Shell(Chr(34) & ModuloStandard.UnitaCD & "AGG\Aggiornamenti.exe" & Chr(34) & " " & myargs, AppWinStyle.MaximizedFocus, True, -1)
 
                     End If
 
@@ -2159,6 +2161,9 @@ Partial Public Class fmOpPreliminari
         Finally
 
             Cursor = System.Windows.Forms.Cursors.Arrow
+
+            ' An early Exit Sub or an error can leave the last connection open.
+            If Not ModuloStandard.RpiConnection Is Nothing Then ModuloStandard.RpiConnection.Close()
 
         End Try
 

@@ -105,6 +105,7 @@ Public Class PreparazioneTests
         MatricolaNonNeiRilasci
         NessunaRelease
         DueRelease
+        NessunaAzienda
     End Enum
 
     <Theory>
@@ -115,6 +116,7 @@ Public Class PreparazioneTests
     <InlineData(Guasto.MatricolaNonNeiRilasci, "non presente su file Rilasci V23")>
     <InlineData(Guasto.NessunaRelease, "Record versione su tabella RELEASE dell'archivio procedure non riscontrato")>
     <InlineData(Guasto.DueRelease, "Record versione su tabella RELEASE dell'archivio procedure non riscontrato")>
+    <InlineData(Guasto.NessunaAzienda, "rilevata assenza record su tabella aziende")>
     Public Sub DatiErrati_FermanoLaPreparazione(ByVal guasto As Guasto, ByVal strMessaggio As String)
         Using amb As New Ambiente(), dlg As New Dialoghi(Function(t) If(t.Contains("vuoi proseguire ugualmente"), "No", ""))
             Select Case guasto
@@ -125,6 +127,7 @@ Public Class PreparazioneTests
                 Case Guasto.MatricolaNonNeiRilasci : amb.ScriviRilasci("M999")
                 Case Guasto.NessunaRelease : Ambiente.Esegui(amb.Archivio, "DELETE FROM RELEASE")
                 Case Guasto.DueRelease : Ambiente.Esegui(amb.Archivio, "INSERT INTO RELEASE VALUES ('Business', 21, 0)")
+                Case Guasto.NessunaAzienda : Ambiente.Esegui(amb.Archivio, "DELETE FROM AZIENDE WHERE AzCodaz <> 'PROVA'")
             End Select
             Dim frm = amb.Apri(guasto <> Guasto.SenzaCfg)
             If guasto = Guasto.SenzaCfg Then frm.ComboProfili.Text = "PROF1 [Business Cube Test] {" & amb.Cartella & "}"
