@@ -4,38 +4,22 @@
 Namespace Excel
 
     Public Class Application
-        Public ReadOnly Workbooks As New Workbooks(Me)
-        Friend ActiveSheet As Worksheet
+        Public ReadOnly Workbooks As New Workbooks()
 
-        ''' <summary>A cell of the active sheet, by its address ("B7").</summary>
-        Public Function Range(ByVal strCella As String) As Range
-            Return ActiveSheet.Range(strCella)
-        End Function
-
+        ''' <summary>Nothing to release: the cells were read on Open.</summary>
         Public Sub Quit()
-            ActiveSheet = Nothing
         End Sub
     End Class
 
     Public Class Workbooks
-        Private ReadOnly oExcel As Application
-
-        Friend Sub New(ByVal app As Application)
-            oExcel = app
-        End Sub
-
-        ''' <summary>Reads every sheet of the file; the sheet it was saved with active becomes the
-        ''' active sheet.</summary>
+        ''' <summary>Reads every sheet of the file.</summary>
         Public Function Open(ByVal strFile As String) As Workbook
-            Dim oBook As New Workbook(strFile)
-            oExcel.ActiveSheet = oBook.Attivo
-            Return oBook
+            Return New Workbook(strFile)
         End Function
     End Class
 
     Public Class Workbook
         Friend ReadOnly Sheets As New List(Of Worksheet)
-        Friend Attivo As Worksheet
 
         Friend Sub New(ByVal strFile As String)
             Dim bXls As Boolean = IO.Path.GetExtension(strFile).ToLowerInvariant() = ".xls"
@@ -49,7 +33,6 @@ Namespace Excel
                             oSheet.Righe.Add(aValori)
                         End While
                         Sheets.Add(oSheet)
-                        If rd.IsActiveSheet OrElse Attivo Is Nothing Then Attivo = oSheet
                     Loop While rd.NextResult()
                 End Using
             End Using
