@@ -65,7 +65,7 @@ Partial Public Class fmOpPreliminari
         sDirScript = ""
         sDirReport = ""
         ' y is the target major version. It names Report23.exe and BusinessV23.key and is compared
-        ' with rel_maior at 1030, so the media files must carry the same number.
+        ' with rel_maior in the RELEASE table, so the media files must carry the same number.
         y = "23"
 
         Try
@@ -240,7 +240,7 @@ Partial Public Class fmOpPreliminari
             IniParent = InStr(ComboProfili.Text, "[", CompareMethod.Binary)
 
             ' This parsing also runs for the manual-selection entry, which has a "[" but no "{".
-            ' The values it produces are replaced at 237 and 238, but the "[" is still needed to
+            ' The values it produces are replaced below, but the "[" is still needed to
             ' get past this line.
             ModuloStandard.ProfiloBus = Trim(Mid(ComboProfili.Text, 1, IniParent - 1))
             sDirScript = Trim(Mid(ComboProfili.Text, IniVirg + 1, FineMeno - IniVirg))
@@ -255,7 +255,7 @@ Partial Public Class fmOpPreliminari
                 OpenFileDialog.Filter = "Programma Cobian Backup Eseguibile (*.CFG) |*.CFG"
                 OpenFileDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
                 ' With CheckFileExists off, a typed name that does not exist is accepted;
-                ' File.Exists at 345 then takes the missing-file branch.
+                ' the File.Exists check on the CFG then takes the missing-file branch.
                 OpenFileDialog.CheckFileExists = False
                 OpenFileDialog.CheckPathExists = False
                 OpenFileDialog.Title = "Selezionare un corretto file *.CFG"
@@ -271,7 +271,7 @@ Partial Public Class fmOpPreliminari
                 End If
 
                 ' The folder is the full path minus the file name and keeps its trailing
-                ' backslash, which 311 removes. The profile name drops the last 4 characters,
+                ' backslash, which is removed later. The profile name drops the last 4 characters,
                 ' assuming a ".CFG" extension. Example: C:\App\PROF1.CFG gives C:\App\ and PROF1.
                 sDirScript = Mid(OpenFileDialog.FileName, 1, Len(OpenFileDialog.FileName) - Len(OpenFileDialog.SafeFileName))
                 ModuloStandard.ProfiloBus = Mid(OpenFileDialog.SafeFileName, 1, Len(OpenFileDialog.SafeFileName) - 4)
@@ -639,7 +639,7 @@ Partial Public Class fmOpPreliminari
 
                 End If
 
-                ' DirAgg loses its trailing backslash for the same reason as sDirScript at 311.
+                ' DirAgg loses its trailing backslash for the same reason as sDirScript.
                 If Microsoft.VisualBasic.Right(ModuloStandard.DirAgg, 1) = "\" Then ModuloStandard.DirAgg = Mid(ModuloStandard.DirAgg, 1, Len(ModuloStandard.DirAgg) - 1)
 
             Else
@@ -696,7 +696,7 @@ Partial Public Class fmOpPreliminari
             For Each MyRowVersione As DataRow In ModuloStandard.DTT.Rows
 
                 ' Only the first 26 characters of @@VERSION are kept, so the product name can be
-                ' compared at 640. "Microsoft SQL Server  2000", with its double space, is exactly
+                ' compared below. "Microsoft SQL Server  2000", with its double space, is exactly
                 ' 26 characters. The 2005 literal is 25 characters, so it matches only when the
                 ' 26th character is whitespace that Trim removes. @@VERSION returns one row, so
                 ' the loop runs once.
@@ -885,8 +885,8 @@ Partial Public Class fmOpPreliminari
                 bEncryptKey = CreateKey("ENCRYPTION_KEY_PLACEHOLDER")
                 bEncryptIV = CreateIV("ENCRYPTION_KEY_PLACEHOLDER")
 
-                ' Decryption writes a plain XML file next to the copy. Both files are deleted at
-                ' 935 and 940 once reading is done.
+                ' Decryption writes a plain XML file next to the copy. Both files are deleted
+                ' once reading is done.
                 EncryptOrDecryptFile(sDirReport & "\" & "Report" & y & ".exe", sDirReport & "\" & "Report" & y & "_decripted.xml", bEncryptKey, bEncryptIV, CryptoAction.ActionDecrypt)
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di lettura dati da archivio " & sDirReport & "\" & "Report" & y & "_decripted.xml")
@@ -948,7 +948,7 @@ Partial Public Class fmOpPreliminari
 
                         If Not xnodeliOpzioni(i) Is Nothing Then
 
-                            ' AltreOpzioni is replaced only after the version check at 721 has
+                            ' AltreOpzioni is replaced only after the version check has
                             ' used the REGEDIT value. The check therefore reflects the installed
                             ' version, while the key file written in step 6 receives the value
                             ' from the release file.
@@ -1031,7 +1031,7 @@ Partial Public Class fmOpPreliminari
 
                         ' This flag is set as soon as the serial number matches, even when
                         ' rl_actkey is absent. It later decides whether /FILEKEY is passed to
-                        ' setup at 1755.
+                        ' setup.
                         ModuloStandard.KeyRilasciTrovata = True
 
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Chiave di attivazione trovata su archivio esterno, per la matricola: " & ModuloStandard.Matricola)
@@ -1041,7 +1041,7 @@ Partial Public Class fmOpPreliminari
                 Next
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Chiudo ed elimino  distruggo i file xml")
-                ' The stream must be closed before the decrypted file can be deleted at 935.
+                ' The stream must be closed before the decrypted file can be deleted.
                 fs.Close()
                 fs = Nothing
 
@@ -1539,8 +1539,8 @@ Partial Public Class fmOpPreliminari
                 End If
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, chiudo il file di testo Chiave di attivazioen BusinessVXX.KEY")
-                ' The writer must be flushed and closed before setup reads the file at 1795 and
-                ' before the copy at 1893.
+                ' The writer must be flushed and closed before setup reads the file and
+                ' before it is copied to DirAgg\Setup.
                 tw.Flush()
                 tw.Close()
 
@@ -1787,7 +1787,7 @@ Partial Public Class fmOpPreliminari
                     ModuloStandard.Steps = "Passaggio 11, Verifico la presenza del Setup nel direttorio Business o nella cartella temporanea di scompattamento pacchetto WEB"
 
                     ' If the media has no Business folder, the message is shown but the run
-                    ' continues. Sourcefile stays empty and the check at 1719 aborts.
+                    ' continues. Sourcefile stays empty and the check before the setup aborts.
                     If Dir(ModuloStandard.UnitaCD & "Business", FileAttribute.Directory) <> "" Then
 
                         drprofilo = New System.IO.DirectoryInfo(ModuloStandard.UnitaCD & "Business")
@@ -1828,8 +1828,8 @@ Partial Public Class fmOpPreliminari
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Tento di rintracciare il Setup lato Client nel direttorio: " & ModuloStandard.DirAgg & "\SETUP oppure in: " & ModuloStandard.UnitaCD & "Business")
 
-                    ' A client looks first in DirAgg\SETUP, the shared copy a server run fills at
-                    ' 1885, and only then on the media.
+                    ' A client looks first in DirAgg\SETUP, the shared copy a server run fills
+                    ' after its own setup, and only then on the media.
                     If Dir(ModuloStandard.DirAgg & "\SETUP", FileAttribute.Directory) <> "" Then
 
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Rintracciato direttorio: " & ModuloStandard.DirAgg & "\SETUP")
