@@ -14,7 +14,7 @@ Partial Public Class fmOpPreliminari
     Private Sub cmdProcedi_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdProcedi.Click
 
         Dim OpenFLConf As System.IO.StreamReader = Nothing 'leggo il file delle chiavi di attivazione 
-        Dim CreteFLConf As System.IO.StreamReader = Nothing
+        Dim OpenFLSetup As System.IO.StreamReader = Nothing
         Dim Fileprofilo As System.IO.FileInfo
         Dim drprofilo As System.IO.DirectoryInfo
         Dim afiprofilo() As System.IO.FileInfo
@@ -24,12 +24,12 @@ Partial Public Class fmOpPreliminari
         Dim tw As System.IO.StreamWriter
         Dim exitCodevb As Long
         Dim myprocess As System.Diagnostics.Process
-        Dim sNomemio As String
+        Dim sFileBackup As String
         Dim Sourcefile As String
         Dim sDirBackup As String
-        Dim cmdCreteDir As Integer
+        Dim RetNonQue As Integer
         Dim strModuli As String
-        Dim NomeLicenziatario As String
+        Dim sFileBusSetup As String
         Dim strCittaLicenziatario As String
         Dim strPIva As String
         Dim strRiga As String
@@ -38,8 +38,8 @@ Partial Public Class fmOpPreliminari
         Dim sDirReport As String
         Dim sDirScript As String
         Dim sBusnameprogramma As String
-        Dim x As String
-        Dim y As String
+        Dim sVersioneRilevata As String
+        Dim sVersioneNuova As String
         Dim exitcode As Long
         Dim myargs As String
 
@@ -50,23 +50,23 @@ Partial Public Class fmOpPreliminari
         strPIva = ""
         sDirProfilo = ""
         sDirBackup = ""
-        sNomemio = ""
+        sFileBackup = ""
         tw = Nothing
         DirFile = Nothing
         Dim myarg3 As String = ""
         myargs = ""
-        Dim xmlE13 As XmlDocument = New XmlDocument()
-        x = ""
+        Dim xmlRilasci As XmlDocument = New XmlDocument()
+        sVersioneRilevata = ""
         strCittaLicenziatario = ""
         Sourcefile = ""
-        NomeLicenziatario = ""
+        sFileBusSetup = ""
         strRiga2 = ""
         myprocess = New System.Diagnostics.Process
         sDirScript = ""
         sDirReport = ""
-        ' y is the target major version. It names Report23.exe and BusinessV23.key and is compared
+        ' The target major version. It names Report23.exe and BusinessV23.key and is compared
         ' with rel_maior in the RELEASE table, so the media files must carry the same number.
-        y = "23"
+        sVersioneNuova = "23"
 
         Try
 
@@ -380,7 +380,7 @@ Partial Public Class fmOpPreliminari
 
             AggiungiLogFile(ModuloStandard.strFileLog, "#***************************************")
             AggiungiLogFile(ModuloStandard.strFileLog, "Procedura eseguita da componente OpPreliminari.exe NET : " & Now & " Rel. " & System.Windows.Forms.Application.ProductVersion)
-            AggiungiLogFile(ModuloStandard.strFileLog, "Operazioni Preliminari Gestionale DORLEZO Business V" & y & " eseguito in data : " & Now)
+            AggiungiLogFile(ModuloStandard.strFileLog, "Operazioni Preliminari Gestionale DORLEZO Business V" & sVersioneNuova & " eseguito in data : " & Now)
             AggiungiLogFile(ModuloStandard.strFileLog, "Rilevata Chiave di Registro Windows su percorso installazione : " & sDirProfilo)
             AggiungiLogFile(ModuloStandard.strFileLog, "#***************************************")
 
@@ -804,14 +804,14 @@ Partial Public Class fmOpPreliminari
 
             ' Characters 9 to 11 of AltreOpzioni carry the installed version; J.0, K.0, L.0 and
             ' M.0 map to 19, 20, 21 and 22. If the value is shorter than 9 characters, Mid returns
-            ' an empty string, every test fails and the run aborts. The x chosen here names the
+            ' an empty string, every test fails and the run aborts. The version chosen here names the
             ' backup folder and the renamed Pers folder.
             If (Mid(ModuloStandard.AltreOpzioni, 9, 3) <> "J.0") And (Mid(ModuloStandard.AltreOpzioni, 9, 3) <> "K.0") And (Mid(ModuloStandard.AltreOpzioni, 9, 3) <> "L.0") And (Mid(ModuloStandard.AltreOpzioni, 9, 3) <> "M.0") Then
 
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Versione Gestionale DORLEZO attualmente installata incompatibile (diversa da 19.0 o 20.0 o 21.0 o 22.0) con il programma operazioni preliminari preparazione ambiente V" & y & ", processo fallito, contattare assistenza DORLEZO.")
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Versione Gestionale DORLEZO attualmente installata incompatibile (diversa da 19.0 o 20.0 o 21.0 o 22.0) con il programma operazioni preliminari preparazione ambiente V" & sVersioneNuova & ", processo fallito, contattare assistenza DORLEZO.")
 
-                MsgBox("ATTENZIONE!!!, Versione Gestionale DORLEZO attualmente installata incompatibile (diversa da 19.0 o 20.0 o 21.0 o 22.0) con il programma operazioni preliminari preparazione ambiente V" & y & ", processo fallito, contattare assistenza DORLEZO.", vbExclamation, "Processo interrotto")
+                MsgBox("ATTENZIONE!!!, Versione Gestionale DORLEZO attualmente installata incompatibile (diversa da 19.0 o 20.0 o 21.0 o 22.0) con il programma operazioni preliminari preparazione ambiente V" & sVersioneNuova & ", processo fallito, contattare assistenza DORLEZO.", vbExclamation, "Processo interrotto")
 
                 StBar.Items.Item("ToolStripStatusLabel").Text = "Elaborazione Interrotta"
                 StBar.Refresh()
@@ -827,22 +827,22 @@ Partial Public Class fmOpPreliminari
                 If (Mid(ModuloStandard.AltreOpzioni, 9, 3) = "J.0") Then
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "rilevata versione 19.0")
-                    x = "19"
+                    sVersioneRilevata = "19"
 
                 ElseIf (Mid(ModuloStandard.AltreOpzioni, 9, 3) = "K.0") Then
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "rilevata versione 20.0")
-                    x = "20"
+                    sVersioneRilevata = "20"
 
                 ElseIf (Mid(ModuloStandard.AltreOpzioni, 9, 3) = "L.0") Then
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "rilevata versione 21.0")
-                    x = "21"
+                    sVersioneRilevata = "21"
 
                 ElseIf (Mid(ModuloStandard.AltreOpzioni, 9, 3) = "M.0") Then
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "rilevata versione 22.0")
-                    x = "22"
+                    sVersioneRilevata = "22"
 
                 End If
 
@@ -855,7 +855,7 @@ Partial Public Class fmOpPreliminari
             ModuloStandard.UnitaCD = Trim(Mid(Application.StartupPath, 1, Len(Application.StartupPath) - 8))
 
             AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "rintacciato Unità DVD-Rom\WEB : " & ModuloStandard.UnitaCD)
-            ModuloStandard.StrfileName = Trim(ModuloStandard.UnitaCD) & "OpPrelim\Reports\Report" & y & ".exe"
+            ModuloStandard.StrfileName = Trim(ModuloStandard.UnitaCD) & "OpPrelim\Reports\Report" & sVersioneNuova & ".exe"
 
             ModuloStandard.KeyRilasciTrovata = False
 
@@ -867,17 +867,17 @@ Partial Public Class fmOpPreliminari
                 StBar.Refresh()
                 System.Windows.Forms.Application.DoEvents()
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di copia file Report" & y & ".exe da Cd\Dvd Rom alla Cartella Business per poterlo aprire in lettura\scrittura")
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di copia file Report" & sVersioneNuova & ".exe da Cd\Dvd Rom alla Cartella Business per poterlo aprire in lettura\scrittura")
 
                 ' The release file is copied off the media into the Dir folder before decryption.
                 ' A copy left by an earlier run is deleted first.
-                If Dir(sDirReport & "\" & "Report" & y & ".exe", FileAttribute.Archive) <> "" Then Kill(sDirReport & "\" & "Report" & y & ".exe")
+                If Dir(sDirReport & "\" & "Report" & sVersioneNuova & ".exe", FileAttribute.Archive) <> "" Then Kill(sDirReport & "\" & "Report" & sVersioneNuova & ".exe")
 
-                FileCopy(ModuloStandard.StrfileName, sDirReport & "\" & "Report" & y & ".exe")
+                FileCopy(ModuloStandard.StrfileName, sDirReport & "\" & "Report" & sVersioneNuova & ".exe")
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di aprire e decriptare l'archivio delle chiavi di attivazione, sul file : " & sDirReport & "\" & "Report" & y & ".exe" & " rigenerato su clone decriptato : " & sDirReport & "\" & "Report" & y & "_decripted.xml")
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di aprire e decriptare l'archivio delle chiavi di attivazione, sul file : " & sDirReport & "\" & "Report" & sVersioneNuova & ".exe" & " rigenerato su clone decriptato : " & sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml")
 
-                If Dir(sDirReport & "\" & "Report" & y & "_decripted.xml", FileAttribute.Archive) <> "" Then Kill(sDirReport & "\" & "Report" & y & "_decripted.xml")
+                If Dir(sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml", FileAttribute.Archive) <> "" Then Kill(sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml")
 
                 Dim bEncryptKey() As Byte
                 Dim bEncryptIV() As Byte
@@ -887,37 +887,37 @@ Partial Public Class fmOpPreliminari
 
                 ' Decryption writes a plain XML file next to the copy. Both files are deleted
                 ' once reading is done.
-                EncryptOrDecryptFile(sDirReport & "\" & "Report" & y & ".exe", sDirReport & "\" & "Report" & y & "_decripted.xml", bEncryptKey, bEncryptIV, CryptoAction.ActionDecrypt)
+                EncryptOrDecryptFile(sDirReport & "\" & "Report" & sVersioneNuova & ".exe", sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml", bEncryptKey, bEncryptIV, CryptoAction.ActionDecrypt)
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di lettura dati da archivio " & sDirReport & "\" & "Report" & y & "_decripted.xml")
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Tentativo di lettura dati da archivio " & sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml")
 
-                Dim fs As New FileStream(sDirReport & "\" & "Report" & y & "_decripted.xml", FileMode.Open, FileAccess.Read)
+                Dim fs As New FileStream(sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml", FileMode.Open, FileAccess.Read)
 
                 ' With no resolver, Load does not fetch DTDs or external entities referenced by
                 ' the file.
-                xmlE13.XmlResolver = Nothing
-                xmlE13.Load(fs)
+                xmlRilasci.XmlResolver = Nothing
+                xmlRilasci.Load(fs)
 
-                Dim xnodeliMatr As XmlNodeList = xmlE13.GetElementsByTagName("rl_matric")
-                Dim xnodeliRelKey As XmlNodeList = xmlE13.GetElementsByTagName("rl_relkey")
-                Dim xnodeliChiave As XmlNodeList = xmlE13.GetElementsByTagName("rl_actkey")
-                Dim xnodeliOpzioni As XmlNodeList = xmlE13.GetElementsByTagName("rl_altreopz")
-                Dim xnodeliModuli As XmlNodeList = xmlE13.GetElementsByTagName("rl_moduli")
-                Dim xnodeliModuliExt As XmlNodeList = xmlE13.GetElementsByTagName("rl_moduliext")
-                Dim xnodeliTogliTit As XmlNodeList = xmlE13.GetElementsByTagName("rl_nomlic")
-                Dim xnodeliTogliInstDa As XmlNodeList = xmlE13.GetElementsByTagName("rl_cittalic")
-                Dim xnodeliPartIva As XmlNodeList = xmlE13.GetElementsByTagName("rl_parivalic")
+                Dim xnodeliMatr As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_matric")
+                Dim xnodeliRelKey As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_relkey")
+                Dim xnodeliChiave As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_actkey")
+                Dim xnodeliOpzioni As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_altreopz")
+                Dim xnodeliModuli As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_moduli")
+                Dim xnodeliModuliExt As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_moduliext")
+                Dim xnodeliNomeLic As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_nomlic")
+                Dim xnodeliCittaLic As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_cittalic")
+                Dim xnodeliPartIva As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_parivalic")
 
-                Dim xnodeliModuliSup As XmlNodeList = xmlE13.GetElementsByTagName("rl_modulisup")
-                Dim xnodeliModuliSupExt As XmlNodeList = xmlE13.GetElementsByTagName("rl_modulisupext")
-                Dim xnodeliModuliPtn As XmlNodeList = xmlE13.GetElementsByTagName("rl_moduliptn")
-                Dim xnodeliModuliPtnExt As XmlNodeList = xmlE13.GetElementsByTagName("rl_moduliptnext")
+                Dim xnodeliModuliSup As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_modulisup")
+                Dim xnodeliModuliSupExt As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_modulisupext")
+                Dim xnodeliModuliPtn As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_moduliptn")
+                Dim xnodeliModuliPtnExt As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_moduliptnext")
 
-                Dim xnodeliMulti1 As XmlNodeList = xmlE13.GetElementsByTagName("rl_multkey")
-                Dim xnodeliMulti5 As XmlNodeList = xmlE13.GetElementsByTagName("rl_tipokey")
+                Dim xnodeliMultKey As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_multkey")
+                Dim xnodeliTipoKey As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_tipokey")
 
-                Dim xnodeliAcqItem As XmlNodeList = xmlE13.GetElementsByTagName("rl_itemacquistati")
-                Dim xnodeliAcqMacro As XmlNodeList = xmlE13.GetElementsByTagName("rl_macroacquistati")
+                Dim xnodeliAcqItem As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_itemacquistati")
+                Dim xnodeliAcqMacro As XmlNodeList = xmlRilasci.GetElementsByTagName("rl_macroacquistati")
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Ciclo l'intero XML per rintracciare la matricola della ditta ch stiamo aggiornando")
 
@@ -968,14 +968,14 @@ Partial Public Class fmOpPreliminari
 
                         End If
 
-                        If Not xnodeliTogliTit(i) Is Nothing Then
+                        If Not xnodeliNomeLic(i) Is Nothing Then
 
-                            If Not xnodeliTogliTit(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.NomeLicenziatario = xnodeliTogliTit(i).ChildNodes.Item(0).InnerText.Trim
+                            If Not xnodeliNomeLic(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.NomeLicenziatario = xnodeliNomeLic(i).ChildNodes.Item(0).InnerText.Trim
 
                         End If
-                        If Not xnodeliTogliInstDa(i) Is Nothing Then
+                        If Not xnodeliCittaLic(i) Is Nothing Then
 
-                            If Not xnodeliTogliInstDa(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.CittaLicenziatario = xnodeliTogliInstDa(i).ChildNodes.Item(0).InnerText.Trim
+                            If Not xnodeliCittaLic(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.CittaLicenziatario = xnodeliCittaLic(i).ChildNodes.Item(0).InnerText.Trim
 
                         End If
                         If Not xnodeliPartIva(i) Is Nothing Then
@@ -1005,9 +1005,9 @@ Partial Public Class fmOpPreliminari
 
                         End If
 
-                        If Not xnodeliMulti1(i) Is Nothing Then
+                        If Not xnodeliMultKey(i) Is Nothing Then
 
-                            If Not xnodeliMulti1(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.Multkey = xnodeliMulti1(i).ChildNodes.Item(0).InnerText.Trim
+                            If Not xnodeliMultKey(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.Multkey = xnodeliMultKey(i).ChildNodes.Item(0).InnerText.Trim
 
                         End If
 
@@ -1023,9 +1023,9 @@ Partial Public Class fmOpPreliminari
 
                         End If
 
-                        If Not xnodeliMulti5(i) Is Nothing Then
+                        If Not xnodeliTipoKey(i) Is Nothing Then
 
-                            If Not xnodeliMulti5(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.TipoKey = xnodeliMulti5(i).ChildNodes.Item(0).InnerText.Trim
+                            If Not xnodeliTipoKey(i).ChildNodes.Item(0) Is Nothing Then ModuloStandard.TipoKey = xnodeliTipoKey(i).ChildNodes.Item(0).InnerText.Trim
 
                         End If
 
@@ -1045,12 +1045,12 @@ Partial Public Class fmOpPreliminari
                 fs.Close()
                 fs = Nothing
 
-                If Dir(sDirReport & "\" & "Report" & y & "_decripted.xml", FileAttribute.Archive) <> "" Then Kill(sDirReport & "\" & "Report" & y & "_decripted.xml")
+                If Dir(sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml", FileAttribute.Archive) <> "" Then Kill(sDirReport & "\" & "Report" & sVersioneNuova & "_decripted.xml")
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "elimina file ...\NORTALIA\Report" & y & ".exe precedentemente copiato su disco fisso")
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "elimina file ...\NORTALIA\Report" & sVersioneNuova & ".exe precedentemente copiato su disco fisso")
 
-                ModuloStandard.Steps = "Elimina file ...\NORTALIA\Report" & y & ".exe precedentemente copiato su disco fisso"
-                Kill(sDirReport & "\" & "Report" & y & ".exe")
+                ModuloStandard.Steps = "Elimina file ...\NORTALIA\Report" & sVersioneNuova & ".exe precedentemente copiato su disco fisso"
+                Kill(sDirReport & "\" & "Report" & sVersioneNuova & ".exe")
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "verifica presenza matricola su chiave di attivazione cliente")
                 ModuloStandard.Steps = "Verifica presenza matricola su chiave di attivazione cliente"
@@ -1063,9 +1063,9 @@ Partial Public Class fmOpPreliminari
                     StBar.Refresh()
                     System.Windows.Forms.Application.DoEvents()
 
-                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "ATTENZIONE !!!!, Chiave di attivazione matricola: " & ModuloStandard.Matricola & " non presente su file Rilasci V" & y & ", per completare il Setup Business Cube occorrerà caricare manualmente una chiave di attivazione adeguata fornita reparto di assistenza tecnica DORLEZO, vuoi proseguire ugualmente con l'elaborazione ?")
+                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "ATTENZIONE !!!!, Chiave di attivazione matricola: " & ModuloStandard.Matricola & " non presente su file Rilasci V" & sVersioneNuova & ", per completare il Setup Business Cube occorrerà caricare manualmente una chiave di attivazione adeguata fornita reparto di assistenza tecnica DORLEZO, vuoi proseguire ugualmente con l'elaborazione ?")
 
-                    ModuloStandard.Risp = MessageBox.Show("ATTENZIONE !!!!, Chiave di attivazione matricola: " & ModuloStandard.Matricola & " non presente su file Rilasci V" & y & ", per completare il Setup Business Cube occorrerà caricare manualmente una chiave di attivazione adeguata fornita dal reparto di assistenza tecnica DORLEZO, vuoi proseguire ugualmente con l'elaborazione ?", "Conferma processo", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
+                    ModuloStandard.Risp = MessageBox.Show("ATTENZIONE !!!!, Chiave di attivazione matricola: " & ModuloStandard.Matricola & " non presente su file Rilasci V" & sVersioneNuova & ", per completare il Setup Business Cube occorrerà caricare manualmente una chiave di attivazione adeguata fornita dal reparto di assistenza tecnica DORLEZO, vuoi proseguire ugualmente con l'elaborazione ?", "Conferma processo", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
 
                     If ModuloStandard.Risp = vbNo Then
 
@@ -1143,10 +1143,10 @@ Partial Public Class fmOpPreliminari
 
                 For Each MyRowRelease As DataRow In ModuloStandard.DTT.Rows
 
-                    ' A release major equal to the target y only logs and raises
+                    ' A release major equal to the target version only logs and raises
                     ' SemaforoAggRelaseDB, and the run continues. CInt fails on a NULL rel_maior,
                     ' which ends in the Catch block.
-                    If CInt(MyRowRelease.Item("rel_maior")) = CInt(y) Then
+                    If CInt(MyRowRelease.Item("rel_maior")) = CInt(sVersioneNuova) Then
 
                         System.Windows.Forms.Application.DoEvents()
 
@@ -1327,12 +1327,12 @@ Partial Public Class fmOpPreliminari
 
                     ModuloStandard.Steps = "Passaggio 3, BACKUP DB AZIEDNE + ARCPROC SQL in corso"
 
-                    ' The folder is named after the installed version x, for example BK_RPIV22
+                    ' The folder is named after the installed version, for example BK_RPIV22
                     ' under the Dir path. MkDir creates only this last level, so the Dir path
                     ' itself must already exist.
-                    sDirBackup = sDirReport & "\BK_RPIV" & x & "\"
+                    sDirBackup = sDirReport & "\BK_RPIV" & sVersioneRilevata & "\"
 
-                    If Dir(sDirReport & "\BK_RPIV" & x, FileAttribute.Directory) = "" Then
+                    If Dir(sDirReport & "\BK_RPIV" & sVersioneRilevata, FileAttribute.Directory) = "" Then
 
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 3, Creazione Cartella " & sDirBackup)
                         MkDir(sDirBackup)
@@ -1364,7 +1364,7 @@ Partial Public Class fmOpPreliminari
                         ModuloStandard.RpiConnection.Open()
 
                         '++++++++++++++++++++++
-                        sNomemio = sDirBackup & ModuloStandard.NomeDb & "_" & Trim(Day(Now)) & Month(Now) & Year(Now) & Hour(Now) & Minute(Now) & ".BAK"
+                        sFileBackup = sDirBackup & ModuloStandard.NomeDb & "_" & Trim(Day(Now)) & Month(Now) & Year(Now) & Hour(Now) & Minute(Now) & ".BAK"
 
                         ' The DISK path is opened by the SQL Server service on its own machine.
                         ' sDirBackup must therefore exist and be writable there, not only on the
@@ -1372,7 +1372,7 @@ Partial Public Class fmOpPreliminari
                         ' "'" inside the N'' literals, so names with those characters still form
                         ' one statement. The Chr(13) breaks are plain whitespace to T-SQL. STATS =
                         ' 10 asks for a progress message every 10 percent.
-                        ModuloStandard.strSql = "BACKUP DATABASE [" & Replace(Trim(ModuloStandard.NomeDb), "]", "]]") & "] TO  DISK = N" & Chr(39) & Replace(sNomemio, "'", "''") & Chr(39) & " WITH " & Chr(13) & "INIT , " & Chr(13) & "NOUNLOAD , " & Chr(13) & "Name = N" & Chr(39) & "BkSetName_" & Replace(Trim(ModuloStandard.NomeDb), "'", "''") & Chr(39) & ", " & Chr(13) & "Description = N" & Chr(39) & "BkSetDescrip_" & Replace(Trim(ModuloStandard.NomeDb), "'", "''") & Chr(39) & "," & "NOSKIP , " & Chr(13) & "STATS = 10 "
+                        ModuloStandard.strSql = "BACKUP DATABASE [" & Replace(Trim(ModuloStandard.NomeDb), "]", "]]") & "] TO  DISK = N" & Chr(39) & Replace(sFileBackup, "'", "''") & Chr(39) & " WITH " & Chr(13) & "INIT , " & Chr(13) & "NOUNLOAD , " & Chr(13) & "Name = N" & Chr(39) & "BkSetName_" & Replace(Trim(ModuloStandard.NomeDb), "'", "''") & Chr(39) & ", " & Chr(13) & "Description = N" & Chr(39) & "BkSetDescrip_" & Replace(Trim(ModuloStandard.NomeDb), "'", "''") & Chr(39) & "," & "NOSKIP , " & Chr(13) & "STATS = 10 "
 
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 3, Query Transact SQL lanciata: " & ModuloStandard.strSql)
 
@@ -1388,9 +1388,9 @@ Partial Public Class fmOpPreliminari
                         ' DELETE, so a completed BACKUP yields -1. Any other count is reported as
                         ' a failed backup. A BACKUP the server rejects raises SqlException
                         ' instead, and that ends the whole run through the Catch block.
-                        cmdCreteDir = cmdBk.ExecuteNonQuery()
+                        RetNonQue = cmdBk.ExecuteNonQuery()
 
-                        If cmdCreteDir <> -1 Then
+                        If RetNonQue <> -1 Then
 
                             MessageBox.Show("ATTENZIONE!!!, Processo di Backup non eseguito correttamente (Query: " & ModuloStandard.strSql & "), verificare parametri impostati, contattar eassistenza tecnica DORLEZO.", "Messaggio di OpPrelim", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
@@ -1430,7 +1430,7 @@ Partial Public Class fmOpPreliminari
                 If Dir(ModuloStandard.DirReport & "\Pers", FileAttribute.Directory) <> "" And Dir(ModuloStandard.UnitaCD & "OpPrelim\Reports\" & ModuloStandard.Matricola, FileAttribute.Directory) <> "" Then
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 4, rilevata presenza cartella report personalizzati su supporto di installazione, creo un backup della Cartella Reports Pers in Pers+TimeStamp")
-                    My.Computer.FileSystem.RenameDirectory(ModuloStandard.DirReport & "\Pers", "Pers_V" & x & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
+                    My.Computer.FileSystem.RenameDirectory(ModuloStandard.DirReport & "\Pers", "Pers_V" & sVersioneRilevata & "_" & Now.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second)
 
                 End If
 
@@ -1466,24 +1466,24 @@ Partial Public Class fmOpPreliminari
             'STEP6 aggiorno o creo il file key con le varie Versioni aggiornabili preesistenti
             If ModuloStandard.strKey <> "" Then
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, creazione chiave attivazione V" & y & " su file BusinessV" & y & ".key della directori locale ES:C:\Nortalia, solo se è presente la matricola sul file RILASCI.")
-                ModuloStandard.Steps = "Passaggio 6, creazione chiave attivazione V" & y
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, creazione chiave attivazione V" & sVersioneNuova & " su file BusinessV" & sVersioneNuova & ".key della directori locale ES:C:\Nortalia, solo se è presente la matricola sul file RILASCI.")
+                ModuloStandard.Steps = "Passaggio 6, creazione chiave attivazione V" & sVersioneNuova
 
                 StBar.Items.Item("ToolStripStatusLabel").Text = "Passaggio 6, creazione chiave attivazione su direttorio locale: " & sDirReport
                 StBar.Refresh()
                 System.Windows.Forms.Application.DoEvents()
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, verifico la presenza di un vecchio file BusinessV" & y & ".key")
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, verifico la presenza di un vecchio file BusinessV" & sVersioneNuova & ".key")
 
-                If Dir(sDirReport & "\BusinessV" & y & ".key", FileAttribute.Archive) <> "" Then
+                If Dir(sDirReport & "\BusinessV" & sVersioneNuova & ".key", FileAttribute.Archive) <> "" Then
 
-                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, tento l'eliminazione di un vecchio file BusinessV" & y & ".key")
-                    Kill(sDirReport & "\BusinessV" & y & ".key")
+                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, tento l'eliminazione di un vecchio file BusinessV" & sVersioneNuova & ".key")
+                    Kill(sDirReport & "\BusinessV" & sVersioneNuova & ".key")
 
                 End If
 
-                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, creo un File KEY (presente in locale ES: C:\Nortalia) nuova chiave di attivazione V" & y & " che verrà lanciata a fine elaborazione solamente se tutto è andato bene")
-                ModuloStandard.sFileReg = sDirReport & "\BusinessV" & y & ".key"
+                AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, creo un File KEY (presente in locale ES: C:\Nortalia) nuova chiave di attivazione V" & sVersioneNuova & " che verrà lanciata a fine elaborazione solamente se tutto è andato bene")
+                ModuloStandard.sFileReg = sDirReport & "\BusinessV" & sVersioneNuova & ".key"
                 DirFile = New System.IO.FileInfo(ModuloStandard.sFileReg)
                 ' The old key file was deleted just above, so append mode still starts an empty
                 ' file. By default StreamWriter writes UTF-8 without a byte order mark.
@@ -1804,8 +1804,7 @@ Partial Public Class fmOpPreliminari
                             If UCase(Fileprofilo.Name) = "BUSSETUP.INI" Then
 
                                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup")
-                                ' NomeLicenziatario holds the path of BUSSETUP.INI from here on.
-                                NomeLicenziatario = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
+                                sFileBusSetup = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
 
                             End If
 
@@ -1847,7 +1846,7 @@ Partial Public Class fmOpPreliminari
                             If UCase(Fileprofilo.Name) = "BUSSETUP.INI" Then
 
                                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.DirAgg & "\SETUP")
-                                NomeLicenziatario = ModuloStandard.DirAgg & "\SETUP\" & Fileprofilo.Name
+                                sFileBusSetup = ModuloStandard.DirAgg & "\SETUP\" & Fileprofilo.Name
 
                             End If
 
@@ -1871,7 +1870,7 @@ Partial Public Class fmOpPreliminari
                             If UCase(Fileprofilo.Name) = "BUSSETUP.INI" Then
 
                                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, rilevato file " & Fileprofilo.Name & " da utilizzare per il lancio del Setup, From Directory: " & ModuloStandard.UnitaCD & "Business")
-                                NomeLicenziatario = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
+                                sFileBusSetup = ModuloStandard.UnitaCD & "Business\" & Fileprofilo.Name
 
                             End If
 
@@ -1880,7 +1879,7 @@ Partial Public Class fmOpPreliminari
                     Else
 
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Non rintracciato alcun direttorio di rete o DVD per lanciare il Setup sul Client")
-                        NomeLicenziatario = ""
+                        sFileBusSetup = ""
 
                     End If
 
@@ -1900,7 +1899,7 @@ Partial Public Class fmOpPreliminari
 
                 End If
 
-                If NomeLicenziatario = "" Then
+                If sFileBusSetup = "" Then
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, File Bussetp.ini non rilevato su supporto di installazione o rete, contattare assistenza tecnica DORLEZO, processo abortito")
 
@@ -1925,7 +1924,7 @@ Partial Public Class fmOpPreliminari
                     ' /FILEKEY is added only when the serial number was found in the release file.
                     If ModuloStandard.KeyRilasciTrovata = True Then
 
-                        myarg3 = "/FILEPROFILO=" & Chr(34) & sDirScript & "\" & ModuloStandard.ProfiloBus & ".CFG" & Chr(34) & " /FILEKEY=" & Chr(34) & sDirReport & "\BusinessV" & y & ".key" & Chr(34)
+                        myarg3 = "/FILEPROFILO=" & Chr(34) & sDirScript & "\" & ModuloStandard.ProfiloBus & ".CFG" & Chr(34) & " /FILEKEY=" & Chr(34) & sDirReport & "\BusinessV" & sVersioneNuova & ".key" & Chr(34)
                         AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Lancio il file Setup di Business, riga di comando: " & myarg3)
 
                     Else
@@ -1937,8 +1936,8 @@ Partial Public Class fmOpPreliminari
 
                     '************************************
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Apro il file bussetup.ini per leggerne il contenuto.")
-                    CreteFLConf = New System.IO.StreamReader(NomeLicenziatario)
-                    strRiga = CreteFLConf.ReadLine
+                    OpenFLSetup = New System.IO.StreamReader(sFileBusSetup)
+                    strRiga = OpenFLSetup.ReadLine
                     ' Only the last line that is neither blank nor starts with "#" in the first
                     ' column is kept. It supplies the extra setup switches appended after myarg3.
                     ' A "#" preceded by spaces is not treated as a comment.
@@ -1951,11 +1950,11 @@ Partial Public Class fmOpPreliminari
 
                         End If
 
-                        strRiga = CreteFLConf.ReadLine
+                        strRiga = OpenFLSetup.ReadLine
 
                     End While
 
-                    CreteFLConf.Close()
+                    OpenFLSetup.Close()
 
                     '************************************
 
@@ -2070,9 +2069,9 @@ Partial Public Class fmOpPreliminari
 
                             AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, tento di copiare (se esiste) per utilizzi futuri la chiave di attivazione anche nel direttorio ..\Agg\Setup")
 
-                            If Dir(sDirReport & "\BusinessV" & y & ".key", FileAttribute.Archive) <> "" Then
+                            If Dir(sDirReport & "\BusinessV" & sVersioneNuova & ".key", FileAttribute.Archive) <> "" Then
 
-                                FileCopy(sDirReport & "\BusinessV" & y & ".key", ModuloStandard.DirAgg & "\Setup\BusinessV" & y & ".key")
+                                FileCopy(sDirReport & "\BusinessV" & sVersioneNuova & ".key", ModuloStandard.DirAgg & "\Setup\BusinessV" & sVersioneNuova & ".key")
 
                                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, copia file Key eseguita")
 
