@@ -51,7 +51,7 @@ Partial Public Class fmOpPreliminari
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(fmOpPreliminari))
         Me.Label1 = New System.Windows.Forms.Label()
         Me.PictureBox1 = New System.Windows.Forms.PictureBox()
-        Me.cmbAnnulla = New System.Windows.Forms.Button()
+        Me.cmdAnnulla = New System.Windows.Forms.Button()
         Me.cmdProcedi = New System.Windows.Forms.Button()
         Me.StBar = New System.Windows.Forms.StatusStrip()
         Me.ToolStripStatusLabel = New System.Windows.Forms.ToolStripStatusLabel()
@@ -86,15 +86,15 @@ Partial Public Class fmOpPreliminari
         Me.PictureBox1.TabIndex = 3
         Me.PictureBox1.TabStop = False
         '
-        'cmbAnnulla
+        'cmdAnnulla
         '
-        Me.cmbAnnulla.Font = New System.Drawing.Font("Microsoft Sans Serif", 14.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.cmbAnnulla.Location = New System.Drawing.Point(253, 331)
-        Me.cmbAnnulla.Name = "cmbAnnulla"
-        Me.cmbAnnulla.Size = New System.Drawing.Size(210, 50)
-        Me.cmbAnnulla.TabIndex = 1
-        Me.cmbAnnulla.Text = " &Annulla"
-        Me.cmbAnnulla.UseVisualStyleBackColor = True
+        Me.cmdAnnulla.Font = New System.Drawing.Font("Microsoft Sans Serif", 14.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.cmdAnnulla.Location = New System.Drawing.Point(253, 331)
+        Me.cmdAnnulla.Name = "cmdAnnulla"
+        Me.cmdAnnulla.Size = New System.Drawing.Size(210, 50)
+        Me.cmdAnnulla.TabIndex = 1
+        Me.cmdAnnulla.Text = " &Annulla"
+        Me.cmdAnnulla.UseVisualStyleBackColor = True
         '
         'cmdProcedi
         '
@@ -181,7 +181,7 @@ Partial Public Class fmOpPreliminari
         Me.Controls.Add(Me.GroupBox1)
         Me.Controls.Add(Me.StBar)
         Me.Controls.Add(Me.cmdProcedi)
-        Me.Controls.Add(Me.cmbAnnulla)
+        Me.Controls.Add(Me.cmdAnnulla)
         Me.Controls.Add(Me.PictureBox1)
         Me.Controls.Add(Me.Label1)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
@@ -201,10 +201,10 @@ Partial Public Class fmOpPreliminari
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
     ''' <summary>
-    ''' WithEvents lets the Handles clause on cmbAnnulla_Click bind; assigning a new button moves
+    ''' WithEvents lets the Handles clause on cmdAnnulla_Click bind; assigning a new button moves
     ''' the handler to it.
     ''' </summary>
-    Friend WithEvents cmbAnnulla As System.Windows.Forms.Button
+    Friend WithEvents cmdAnnulla As System.Windows.Forms.Button
     Friend WithEvents cmdProcedi As System.Windows.Forms.Button
     Friend WithEvents StBar As System.Windows.Forms.StatusStrip
     Friend WithEvents ToolStripStatusLabel As System.Windows.Forms.ToolStripStatusLabel
@@ -217,7 +217,7 @@ Partial Public Class fmOpPreliminari
     ''' <summary>
     ''' Cancel only closes this form; no preparation step runs.
     ''' </summary>
-    Private Sub cmbAnnulla_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbAnnulla.Click
+    Private Sub cmdAnnulla_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAnnulla.Click
         Me.Close()
     End Sub
 

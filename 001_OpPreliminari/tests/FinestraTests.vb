@@ -23,7 +23,7 @@ Public Class FinestraTests
     Public Sub Annulla_ChiudeLaFinestra()
         Using amb As New Ambiente(False)
             Dim frm = amb.Apri(False)
-            frm.cmbAnnulla.PerformClick()
+            frm.cmdAnnulla.PerformClick()
             Assert.True(frm.IsDisposed)
         End Using
     End Sub
