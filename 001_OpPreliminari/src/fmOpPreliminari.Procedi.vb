@@ -20,7 +20,6 @@ Partial Public Class fmOpPreliminari
         Dim afiprofilo() As System.IO.FileInfo
         Dim myAry() As System.IO.FileInfo
         Dim di As System.IO.DirectoryInfo
-        Dim DirFile As System.IO.FileInfo
         Dim tw As System.IO.StreamWriter
         Dim exitCodevb As Long
         Dim myprocess As System.Diagnostics.Process
@@ -28,10 +27,7 @@ Partial Public Class fmOpPreliminari
         Dim Sourcefile As String
         Dim sDirBackup As String
         Dim RetNonQue As Integer
-        Dim strModuli As String
         Dim sFileBusSetup As String
-        Dim strCittaLicenziatario As String
-        Dim strPIva As String
         Dim strRiga As String
         Dim strRiga2 As String
         Dim sDirProfilo As String
@@ -44,20 +40,15 @@ Partial Public Class fmOpPreliminari
         Dim myargs As String
 
         strRiga = ""
-        strModuli = Nothing
-        Dim myarg4 As String = ""
         sBusnameprogramma = ""
-        strPIva = ""
         sDirProfilo = ""
         sDirBackup = ""
         sFileBackup = ""
         tw = Nothing
-        DirFile = Nothing
         Dim myarg3 As String = ""
         myargs = ""
         Dim xmlRilasci As XmlDocument = New XmlDocument()
         sVersioneRilevata = ""
-        strCittaLicenziatario = ""
         Sourcefile = ""
         sFileBusSetup = ""
         strRiga2 = ""
@@ -229,7 +220,6 @@ Partial Public Class fmOpPreliminari
             Dim IniVirg As Integer
             Dim FineMeno As Integer
             Dim IniParent As Integer
-            Dim boolVersione23 As Boolean
             ' The combo text is expected as "profile [..] {folder}". The profile is the text
             ' before the first "[". The folder is everything after "{" except the final character.
             ' Example: "P [a] {C:\X}" is 12 characters with "{" at 7, so Mid(text, 8, 11 - 7) =
@@ -244,9 +234,6 @@ Partial Public Class fmOpPreliminari
             ' get past this line.
             ModuloStandard.ProfiloBus = Trim(Mid(ComboProfili.Text, 1, IniParent - 1))
             sDirScript = Trim(Mid(ComboProfili.Text, IniVirg + 1, FineMeno - IniVirg))
-
-            ' Only an upper-case "X64" in the combo text sets this flag.
-            boolVersione23 = IIf(InStr(ComboProfili.Text, "X64", CompareMethod.Binary) = 0, False, True)
 
             '****************************************************************
             If ComboProfili.Text = "(Selezione manuale file di configurazione profilo [*.CFG])" Then
@@ -1484,7 +1471,6 @@ Partial Public Class fmOpPreliminari
 
                 AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 6, creo un File KEY (presente in locale ES: C:\Nortalia) nuova chiave di attivazione V" & sVersioneNuova & " che verrà lanciata a fine elaborazione solamente se tutto è andato bene")
                 ModuloStandard.sFileReg = sDirReport & "\BusinessV" & sVersioneNuova & ".key"
-                DirFile = New System.IO.FileInfo(ModuloStandard.sFileReg)
                 ' The old key file was deleted just above, so append mode still starts an empty
                 ' file. By default StreamWriter writes UTF-8 without a byte order mark.
                 tw = New System.IO.StreamWriter(ModuloStandard.sFileReg, True)
@@ -1606,10 +1592,7 @@ Partial Public Class fmOpPreliminari
 
                     AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 8, Stringa di connessione: " & ModuloStandard.ListaDB(iDb).StringaConn)
 
-                    Dim bEseguCancTab As Boolean
-                    bEseguCancTab = False
-
-                    bEseguCancTab = DropTableHHSCUDO1(ModuloStandard.ListaDB(iDb).StringaConn)
+                    DropTableHHSCUDO1(ModuloStandard.ListaDB(iDb).StringaConn)
                     DropTableHHSCUDO2(ModuloStandard.ListaDB(iDb).StringaConn)
                     DropTableHHSCUDO3(ModuloStandard.ListaDB(iDb).StringaConn)
                     DropTableHHSCUDO4(ModuloStandard.ListaDB(iDb).StringaConn)
