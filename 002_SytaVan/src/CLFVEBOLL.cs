@@ -1,9 +1,7 @@
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
-using SytaVan;
 using System;
 using System.Data;
-using System.Runtime.CompilerServices;
 
 namespace SytaVan
 {
@@ -25,24 +23,24 @@ namespace SytaVan
 				{
 					// The recalculation runs only when the row has both an article code and a unit
 					// of measure; either one empty leaves the quantity untouched.
-					if ( Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), "", false) != 0 & Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_unmis"])), "", false) != 0 )
+					if ( Convert.ToString(e.Row["ec_codart"]) != "" & Convert.ToString(e.Row["ec_unmis"]) != "" )
 					{
 						// Since & binds tighter than |, this reads: the flag is off, or the flag
 						// is on and the current quantity is zero. With the flag on, a quantity
 						// already entered is kept.
-						if ( !( lNoModifQuantSuColli != 0 ) | lNoModifQuantSuColli != 0 & decimal.Compare(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_quant"])), decimal.Zero) == 0 )
+						if ( lNoModifQuantSuColli == 0 | lNoModifQuantSuColli != 0 & decimal.Compare(CLN__STD.NTSCDec(e.Row["ec_quant"]), decimal.Zero) == 0 )
 						{
-							if ( GetMemDttArti(CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"]))).Rows.Count > 0 )
+							if ( GetMemDttArti(CLN__STD.NTSCStr(e.Row["ec_codart"])).Rows.Count > 0 )
 							{
 								// This step is skipped for articles with a non-zero ar_codtagl,
 								// but only while bModTCO is set.
-								if ( !bModTCO | CLN__STD.NTSCInt(RuntimeHelpers.GetObjectValue(GetMemDttArti(CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"]))).Rows[0]["ar_codtagl"])) == 0 )
+								if ( !bModTCO | CLN__STD.NTSCInt(GetMemDttArti(CLN__STD.NTSCStr(e.Row["ec_codart"])).Rows[0]["ar_codtagl"]) == 0 )
 								{
 									// For articles D and M the quantity is simply the package
 									// count, with no measure conversion.
-									if ( Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), "D", false) == 0 | Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), "M", false) == 0 )
+									if ( Convert.ToString(e.Row["ec_codart"]) == "D" | Convert.ToString(e.Row["ec_codart"]) == "M" )
 									{
-										e.Row["ec_quant"] = RuntimeHelpers.GetObjectValue(e.Row["ec_colli"]);
+										e.Row["ec_quant"] = e.Row["ec_colli"];
 									}
 									else
 									{
@@ -50,9 +48,9 @@ namespace SytaVan
 										// succeeds. An error message is raised even on success,
 										// because the conversion can fill strErrore and still
 										// return true.
-										if ( CalcolaQtaVetrai(CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_unmis"])), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_colli"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura1"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura2"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura3"]))), ref strErrore, ref decQuant) )
+										if ( CalcolaQtaVetrai(CLN__STD.NTSCStr(e.Row["ec_codart"]), CLN__STD.NTSCStr(e.Row["ec_unmis"]), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_colli"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura1"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura2"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura3"])), ref strErrore, ref decQuant) )
 											e.Row["ec_quant"] = decQuant;
-										if ( Operators.CompareString(strErrore, "", false) != 0 )
+										if ( !string.IsNullOrEmpty(strErrore) )
 										{
 											var arg = new NTSEventArgs("", strErrore);
 											base.ThrowRemoteEvent( ref arg);
@@ -68,10 +66,9 @@ namespace SytaVan
 				functionReturnValue = true;
 				return functionReturnValue;
 			}
-			catch ( Exception exc )
+			catch ( Exception ex )
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				object objThis = this;
 				CLN__STD.GestErr(ex, ref objThis, "");
 				ProjectData.ClearProjectError();
@@ -89,11 +86,11 @@ namespace SytaVan
 			{
 				// Articles D and M are excluded here because their quantity follows the packages
 				// and not the measures.
-				if ( Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), "D", false) != 0 & Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), "M", false) != 0 )
+				if ( Convert.ToString(e.Row["ec_codart"]) != "D" & Convert.ToString(e.Row["ec_codart"]) != "M" )
 				{
-					if ( CalcolaQtaVetrai(CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_unmis"])), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_colli"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura1"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura2"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura3"]))), ref strErrore, ref decQuant) )
+					if ( CalcolaQtaVetrai(CLN__STD.NTSCStr(e.Row["ec_codart"]), CLN__STD.NTSCStr(e.Row["ec_unmis"]), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_colli"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura1"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura2"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura3"])), ref strErrore, ref decQuant) )
 						e.Row["ec_quant"] = decQuant;
-					if ( Operators.CompareString(strErrore, "", false) != 0 )
+					if ( !string.IsNullOrEmpty(strErrore) )
 					{
 						var arg = new NTSEventArgs("", strErrore);
 						base.ThrowRemoteEvent( ref arg);
@@ -102,10 +99,9 @@ namespace SytaVan
 				functionReturnValue = true;
 				return functionReturnValue;
 			}
-			catch ( Exception exc )
+			catch ( Exception ex )
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				object objThis = this;
 				CLN__STD.GestErr(ex, ref objThis, "");
 				ProjectData.ClearProjectError();
@@ -121,11 +117,11 @@ namespace SytaVan
 			string strErrore = "";
 			try
 			{
-				if ( Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), "D", false) != 0 & Operators.CompareString(Convert.ToString(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), "M", false) != 0 )
+				if ( Convert.ToString(e.Row["ec_codart"]) != "D" & Convert.ToString(e.Row["ec_codart"]) != "M" )
 				{
-					if ( CalcolaQtaVetrai(CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_codart"])), CLN__STD.NTSCStr(RuntimeHelpers.GetObjectValue(e.Row["ec_unmis"])), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_colli"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura1"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura2"]))), Convert.ToDouble(CLN__STD.NTSCDec(RuntimeHelpers.GetObjectValue(e.Row["ec_misura3"]))), ref strErrore, ref decQuant) )
+					if ( CalcolaQtaVetrai(CLN__STD.NTSCStr(e.Row["ec_codart"]), CLN__STD.NTSCStr(e.Row["ec_unmis"]), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_colli"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura1"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura2"])), Convert.ToDouble(CLN__STD.NTSCDec(e.Row["ec_misura3"])), ref strErrore, ref decQuant) )
 						e.Row["ec_quant"] = decQuant;
-					if ( Operators.CompareString(strErrore, "", false) != 0 )
+					if ( !string.IsNullOrEmpty(strErrore) )
 					{
 						var arg = new NTSEventArgs("", strErrore);
 						base.ThrowRemoteEvent( ref arg);
@@ -134,10 +130,9 @@ namespace SytaVan
 				functionReturnValue = true;
 				return functionReturnValue;
 			}
-			catch ( Exception exc )
+			catch ( Exception ex )
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				object objThis = this;
 				CLN__STD.GestErr(ex, ref objThis, "");
 				ProjectData.ClearProjectError();
@@ -161,7 +156,7 @@ namespace SytaVan
 				// below.
 				dWidth = ArrotondamentoVetrai(dWidth);
 				dHeight = ArrotondamentoVetrai(dHeight);
-				if ( Operators.CompareString(sCodArt, "L", false) == 0 )
+				if ( sCodArt == "L" )
 				{
 					// Article L starts again from the raw measures and only rounds them up to
 					// whole units, so 24.2 becomes 25 and neither the multiple of four nor the
@@ -173,7 +168,7 @@ namespace SytaVan
 					if ( dHeight - Conversion.Int(dHeight) != 0d )
 						dHeight = Conversion.Int(dHeight) + 1;
 				}
-				if ( Operators.CompareString(sCodArt, "L", false) != 0 )
+				if ( sCodArt != "L" )
 				{
 					// Every article except L gets a minimum side of 24 after rounding, so 10 by 10
 					// is priced as 24 by 24.
@@ -182,18 +177,8 @@ namespace SytaVan
 					if ( dHeight < 24d )
 						dHeight = 24;
 				}
-				CLELBMENU tmpObj;
-				tmpObj = (CLELBMENU) (object) base.oCleComm;
-				string strCodDittaP;
-				strCodDittaP = strDittaCorrente;
-				string strCodArt = sCodArt;
-				string strUnMis = sUnMis;
-				decimal decColli = decimal.One;
-				decimal decMisura1 = CLN__STD.NTSCDec(dWidth);
-				decimal decMisura2 = CLN__STD.NTSCDec(dHeight);
-				decimal decMisura3 = CLN__STD.NTSCDec(dMisura3);
 				bool bFlag = false;
-				if ( tmpObj.ConvQuantUMP(strCodDittaP, strCodArt, strUnMis, decColli, decMisura1, decMisura2, decMisura3, ref dQuant, ref bFlag, ref strErrore, 2, ".", ".", decimal.MinusOne, ".", decimal.MinusOne, ".", ".") )
+				if ( ((CLELBMENU) base.oCleComm).ConvQuantUMP(strDittaCorrente, sCodArt, sUnMis, decimal.One, CLN__STD.NTSCDec(dWidth), CLN__STD.NTSCDec(dHeight), CLN__STD.NTSCDec(dMisura3), ref dQuant, ref bFlag, ref strErrore, 2, ".", ".", decimal.MinusOne, ".", decimal.MinusOne, ".", ".") )
 				{
 					// Small pieces of articles X1, X2 and X3 are raised to a fixed size before the
 					// final conversion below. Area is width×height/10000. Example X2: 48×48 gives
@@ -233,48 +218,27 @@ namespace SytaVan
 							}
 					}
 				}
-				if ( Operators.CompareString(sCodArt, "L", false) == 0 )
+				if ( sCodArt == "L" )
 				{
-					CLELBMENU tmpObj1;
-					tmpObj1 = (CLELBMENU) (object) base.oCleComm;
-					string strCodDittaP1;
-					strCodDittaP1 = strDittaCorrente;
-					string strCodArt1 = sCodArt;
-					string strUnMis1 = sUnMis.ToString();
-					decimal decColli1 = decimal.One;
-					decimal decMisura1L = CLN__STD.NTSCDec(dWidth);
-					decimal decMisura2L = CLN__STD.NTSCDec(dHeight);
-					decimal decMisura3L = CLN__STD.NTSCDec(dMisura3);
 					bFlag = false;
-					if ( tmpObj1.ConvQuantUMP(strCodDittaP1, strCodArt1, strUnMis1, decColli1, decMisura1L, decMisura2L, decMisura3L, ref dQuant, ref bFlag, ref strErrore, 2, ".", ".", decimal.MinusOne, ".", decimal.MinusOne, ".", ".") )
+					if ( ((CLELBMENU) base.oCleComm).ConvQuantUMP(strDittaCorrente, sCodArt, sUnMis, decimal.One, CLN__STD.NTSCDec(dWidth), CLN__STD.NTSCDec(dHeight), CLN__STD.NTSCDec(dMisura3), ref dQuant, ref bFlag, ref strErrore, 2, ".", ".", decimal.MinusOne, ".", decimal.MinusOne, ".", ".") )
 						dQuant = decimal.Multiply(dQuant, CLN__STD.NTSCDec(dColli));
 					else
 						dQuant = default(decimal);
 				}
 				else
 				{
-					CLELBMENU tmpObj2;
-					tmpObj2 = (CLELBMENU) (object) base.oCleComm;
-					string strCodDittaP2;
-					strCodDittaP2 = strDittaCorrente;
-					string strCodArt2 = sCodArt;
-					string strUnMis2 = sUnMis;
-					decimal decColli2 = decimal.One;
-					decimal decMisura1A = CLN__STD.NTSCDec(dWidth);
-					decimal decMisura2A = CLN__STD.NTSCDec(dHeight);
-					decimal decMisura3A = CLN__STD.NTSCDec(dMisura3);
 					bFlag = false;
-					if ( tmpObj2.ConvQuantUMP(strCodDittaP2, strCodArt2, strUnMis2, decColli2, decMisura1A, decMisura2A, decMisura3A, ref dQuant, ref bFlag, ref strErrore, 2, ".", ".", decimal.MinusOne, ".", decimal.MinusOne, ".", ".") )
+					if ( ((CLELBMENU) base.oCleComm).ConvQuantUMP(strDittaCorrente, sCodArt, sUnMis, decimal.One, CLN__STD.NTSCDec(dWidth), CLN__STD.NTSCDec(dHeight), CLN__STD.NTSCDec(dMisura3), ref dQuant, ref bFlag, ref strErrore, 2, ".", ".", decimal.MinusOne, ".", decimal.MinusOne, ".", ".") )
 						dQuant = decimal.Multiply(dQuant, CLN__STD.NTSCDec(dColli));
 					else
 						dQuant = default(decimal);
 				}
 				functionReturnValue = true;
 			}
-			catch ( Exception exc )
+			catch ( Exception ex )
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				// The custom prefix is added in front of any message the conversion had already
 				// put in strErrore.
 				strErrore = "ATTENZIONE!!! Errore su funzione personalizzata CalcolaQtaVetrai componente BFVEBOLL, contattare assistenza tecnica, codice e descrizione errore: " + strErrore;
@@ -290,7 +254,6 @@ namespace SytaVan
 		/// </summary>
 		public double ArrotondamentoVetrai(double Numero)
 		{
-			double functionReturnValue = 0;
 			double i = 0;
 			if ( Numero > Conversion.Int(Numero) )
 				Numero = Conversion.Int(Numero) + 1;
@@ -305,8 +268,7 @@ namespace SytaVan
 				i += 1;
 			}
 			while ( i <= 4 );
-			functionReturnValue = Numero;
-			return functionReturnValue;
+			return Numero;
 		}
 	}
 }
