@@ -143,9 +143,7 @@ Public Class BNMGSTLIVBS
                 path = oApp.ServerDir & "Asc\ImportazioneFornitoriVari.xls"
             End If
         Catch ex As Exception
-            Dim oErr As Object
-            oErr = Nothing
-            Dim sRet As String = CLN__STD.GestError(ex, oErr, "", oApp.InfoError, oApp.ErrorLogFile, True)
+            CLN__STD.GestError(ex, Nothing, "", oApp.InfoError, oApp.ErrorLogFile, True)
         End Try
     End Sub
 
@@ -400,7 +398,7 @@ Public Class BNMGSTLIVBS
     Private Function checkFinalRow(ByVal i As Integer, ByVal oSheetFoglio As Excel.Worksheet) As Boolean
         Try
             Dim strRet As String = ""
-            strRet = CLN__STD.NTSCStr(oSheetFoglio.Range(DaNumeroALetteraExcel(2) + CStr(i)).Value).Trim
+            strRet = CLN__STD.NTSCStr(oSheetFoglio.Range(DaNumeroALetteraExcel(INDEX_CODARTFORN) + CStr(i)).Value).Trim
             Console.WriteLine(strRet)
             If strRet = "" Then
                 Return False
@@ -416,11 +414,11 @@ Public Class BNMGSTLIVBS
 
     Public Function ImportaFile(ByRef oIn As Object, ByRef oApp As Object) As Boolean
         Dim ris As DialogResult
-        Dim strErrore As String = ""
+        Dim strCampo As String = ""
         Dim fErr As StreamWriter
 
         ' A date equal to 01/01/1900 is treated as no valid date entered.
-        If CDate(edData.TextData.Date).ToString("dd/MM/yyyy") = "01/01/1900" Then
+        If edData.TextData.Date.ToString("dd/MM/yyyy") = "01/01/1900" Then
             oApp.msgBoxErr("Formato data non corretto")
             Return False
         End If
@@ -494,10 +492,10 @@ Public Class BNMGSTLIVBS
                 ' through checkFinalRow. The sheet's row count is only an upper limit.
                 For index = FIRST_ROW To oSheet.Rows.Count - 1
                     written_row = written_row + 1
-                    strErrore = CLN__STD.NTSCStr(oSheet.Range(DaNumeroALetteraExcel(2) + CStr(index)).Value).Trim
+                    strCampo = CLN__STD.NTSCStr(oSheet.Range(DaNumeroALetteraExcel(INDEX_CODARTFORN) + CStr(index)).Value).Trim
                     ' The grid code is the sigla followed by the supplier code, uppercased. Sigla
                     ' "AB" and code "123" give "AB123".
-                    Dim cod_work As String = UCase(sigla & strErrore)
+                    Dim cod_work As String = UCase(sigla & strCampo)
                     If findCodInGrindAndWrite(index, cod_work, oSheet, update_descr, oIn, oApp) Then
                         read_row = read_row + 1
                     Else
@@ -509,8 +507,8 @@ Public Class BNMGSTLIVBS
                             counter = counter + 1
                         End If
                         Try
-                            strErrore = CLN__STD.NTSCStr(oSheet.Range(DaNumeroALetteraExcel(INDEX_DESC) + CStr(index)).Value).Trim
-                            listNotFound.Add(UCase(cod_work + " - " + strErrore))
+                            strCampo = CLN__STD.NTSCStr(oSheet.Range(DaNumeroALetteraExcel(INDEX_DESC) + CStr(index)).Value).Trim
+                            listNotFound.Add(UCase(cod_work + " - " + strCampo))
                         Catch ex As Exception
                             listNotFound.Add(cod_work + " - Nessuna descrizione")
                         End Try
@@ -552,7 +550,7 @@ Public Class BNMGSTLIVBS
                 If listErr.Count > 0 Then
                     strErrMsg = strErrMsg + "ARTICOLI NON IMPORTATI CORRETTAMENTE: " + vbNewLine
                     For Each element As String In listErr
-                        strErrMsg = strErrMsg + element.ToString + vbNewLine
+                        strErrMsg = strErrMsg + element + vbNewLine
                     Next
                 End If
                 ' All description updates go into one batch of statements separated by semicolons,
@@ -583,7 +581,7 @@ Public Class BNMGSTLIVBS
                     fErr.Write("ARTICOLI SENZA CORRISPONDENZE IN GRIGLIA" & vbNewLine & vbNewLine)
                     fErr.Write("-----------------------------------------" & vbNewLine & vbNewLine)
                     For Each element As String In listNotFound
-                        fErr.Write(element.ToString + vbNewLine)
+                        fErr.Write(element + vbNewLine)
                     Next
                     fErr.Flush()
                     fErr.Close()
@@ -599,13 +597,13 @@ Public Class BNMGSTLIVBS
                     fErr.Write("----------------------------------" + vbNewLine + vbNewLine)
                     fErr.WriteLine("  SIGLA  --- CODART  ")
                     For Each element As String In listInsert
-                        fErr.WriteLine(element.ToString)
+                        fErr.WriteLine(element)
                     Next
                     fErr.Flush()
                     fErr.Close()
                     add_art_cat_forn = True
                 End If
-                If (Not strErrMsg.ToString = " ") Then
+                If (Not strErrMsg = " ") Then
                     oApp.msgBoxInfo(strErrMsg)
                 End If
             Catch ex As Exception
@@ -685,8 +683,7 @@ Public Class BNMGSTLIVBS
             lCount = lCount + 64
             Return strConv + Chr(lCount)
         Catch ex As Exception
-            Dim sRet As String
-            sRet = CLN__STD.GestError(ex, Me, "", oApp2.InfoError, oApp2.ErrorLogFile, True)
+            CLN__STD.GestError(ex, Me, "", oApp2.InfoError, oApp2.ErrorLogFile, True)
             Return ""
         End Try
     End Function
