@@ -449,14 +449,13 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHSCUDO1"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             ' The timeout is in seconds, well above the 30-second default, so a drop waiting on
             ' locks is not cut short.
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
@@ -487,12 +486,11 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHSCUDO2"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
@@ -520,12 +518,11 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHSCUDO3"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
@@ -553,12 +550,11 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHSCUDO4"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
@@ -586,12 +582,11 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHMBASE"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
@@ -619,12 +614,11 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHMCLIFOR"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
@@ -652,12 +646,11 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHMIVA"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
@@ -685,12 +678,11 @@ Module ModuloStandard
 
             strSql = "DROP TABLE HHMOPER"
             AggiungiLogFile(strFileLog, Now & ": " & "Passaggio 8, Query Transact SQL lanciata: " & strSql)
-            Dim RetNonQue As Long
             Dim cmd As SqlCommand
             cmd = New SqlCommand(strSql, RpiConnection)
             cmd.CommandType = CommandType.Text
             cmd.CommandTimeout = 1000
-            RetNonQue = cmd.ExecuteNonQuery()
+            cmd.ExecuteNonQuery()
             cmd.Dispose()
 
             RpiConnection.Close()
