@@ -730,7 +730,8 @@ Partial Public Class fmOpPreliminari
             System.Windows.Forms.Application.DoEvents()
 
 
-            ' Return_SO is filled elsewhere; only these exact strings block the run.
+            ' Return_SO names the Windows version that Environment.OSVersion reports; only these exact
+            ' strings block the run.
             If ModuloStandard.Return_SO = "Microsoft Windows XP" Or ModuloStandard.Return_SO = "Microsoft Windows 2003 Server o XP 64 Bit" Then
 
                 ModuloStandard.Steps = "Emerso problema su rilevazione Sistema Operativo, verificare e contattare assistenza."
