@@ -45,7 +45,7 @@ Partial Public Class fmOpPreliminari
         sDirBackup = ""
         sFileBackup = ""
         tw = Nothing
-        Dim myarg3 As String = ""
+        Dim myargsSetup As String = ""
         myargs = ""
         Dim xmlRilasci As XmlDocument = New XmlDocument()
         sVersioneRilevata = ""
@@ -217,7 +217,7 @@ Partial Public Class fmOpPreliminari
             End If
             '----------------------------
 
-            Dim IniVirg As Integer
+            Dim IniGraffa As Integer
             Dim FineMeno As Integer
             Dim IniParent As Integer
             ' The combo text is expected as "profile [..] {folder}". The profile is the text
@@ -226,14 +226,14 @@ Partial Public Class fmOpPreliminari
             ' "C:\X" and the profile is "P". Without a "[", the Mid length becomes -1 and the
             ' Catch block aborts.
             FineMeno = Len(ComboProfili.Text) - 1
-            IniVirg = InStr(ComboProfili.Text, "{", CompareMethod.Binary)
+            IniGraffa = InStr(ComboProfili.Text, "{", CompareMethod.Binary)
             IniParent = InStr(ComboProfili.Text, "[", CompareMethod.Binary)
 
             ' This parsing also runs for the manual-selection entry, which has a "[" but no "{".
             ' The values it produces are replaced below, but the "[" is still needed to
             ' get past this line.
             ModuloStandard.ProfiloBus = Trim(Mid(ComboProfili.Text, 1, IniParent - 1))
-            sDirScript = Trim(Mid(ComboProfili.Text, IniVirg + 1, FineMeno - IniVirg))
+            sDirScript = Trim(Mid(ComboProfili.Text, IniGraffa + 1, FineMeno - IniGraffa))
 
             '****************************************************************
             If ComboProfili.Text = "(Selezione manuale file di configurazione profilo [*.CFG])" Then
@@ -1908,13 +1908,13 @@ Partial Public Class fmOpPreliminari
                     ' /FILEKEY is added only when the serial number was found in the release file.
                     If ModuloStandard.KeyRilasciTrovata = True Then
 
-                        myarg3 = "/FILEPROFILO=" & Chr(34) & sDirScript & "\" & ModuloStandard.ProfiloBus & ".CFG" & Chr(34) & " /FILEKEY=" & Chr(34) & sDirReport & "\BusinessV" & sVersioneNuova & ".key" & Chr(34)
-                        AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Lancio il file Setup di Business, riga di comando: " & myarg3)
+                        myargsSetup = "/FILEPROFILO=" & Chr(34) & sDirScript & "\" & ModuloStandard.ProfiloBus & ".CFG" & Chr(34) & " /FILEKEY=" & Chr(34) & sDirReport & "\BusinessV" & sVersioneNuova & ".key" & Chr(34)
+                        AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Lancio il file Setup di Business, riga di comando: " & myargsSetup)
 
                     Else
 
-                        myarg3 = "/FILEPROFILO=" & Chr(34) & sDirScript & "\" & ModuloStandard.ProfiloBus & ".CFG" & Chr(34)
-                        AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Lancio il file Setup Business, riga di comando: " & myarg3)
+                        myargsSetup = "/FILEPROFILO=" & Chr(34) & sDirScript & "\" & ModuloStandard.ProfiloBus & ".CFG" & Chr(34)
+                        AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, Lancio il file Setup Business, riga di comando: " & myargsSetup)
 
                     End If
 
@@ -1923,7 +1923,7 @@ Partial Public Class fmOpPreliminari
                     OpenFLSetup = New System.IO.StreamReader(sFileBusSetup)
                     strRiga = OpenFLSetup.ReadLine
                     ' Only the last line that is neither blank nor starts with "#" in the first
-                    ' column is kept. It supplies the extra setup switches appended after myarg3.
+                    ' column is kept. It supplies the extra setup switches appended after myargsSetup.
                     ' A "#" preceded by spaces is not treated as a comment.
                     While Not strRiga Is Nothing
 
@@ -1942,17 +1942,17 @@ Partial Public Class fmOpPreliminari
 
                     '************************************
 
-                    StBar.Items.Item("ToolStripStatusLabel").Text = "Passaggio 11, lancio Setup tramite la seguente stringa: " & Sourcefile & " " & myarg3 & " " & strRiga2
+                    StBar.Items.Item("ToolStripStatusLabel").Text = "Passaggio 11, lancio Setup tramite la seguente stringa: " & Sourcefile & " " & myargsSetup & " " & strRiga2
                     StBar.Refresh()
                     System.Windows.Forms.Application.DoEvents()
 
-                    ModuloStandard.Steps = "Passaggio 11, lancio Setup tramite la seguente stringa: " & Sourcefile & " " & myarg3 & " " & strRiga2
-                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, lancio Setup tramite la seguente stringa: " & Sourcefile & " " & myarg3 & " " & strRiga2)
+                    ModuloStandard.Steps = "Passaggio 11, lancio Setup tramite la seguente stringa: " & Sourcefile & " " & myargsSetup & " " & strRiga2
+                    AggiungiLogFile(ModuloStandard.strFileLog, Now() & ": " & "Passaggio 11, lancio Setup tramite la seguente stringa: " & Sourcefile & " " & myargsSetup & " " & strRiga2)
 
                     ' Exit codes use the same grouping as the fresh install: 0 and unlisted codes
                     ' continue without a prompt. Yes is the default answer to continue after an
                     ' error.
-                    myprocess = System.Diagnostics.Process.Start(Sourcefile, myarg3 & " " & strRiga2)
+                    myprocess = System.Diagnostics.Process.Start(Sourcefile, myargsSetup & " " & strRiga2)
                     myprocess.WaitForInputIdle()
                     myprocess.WaitForExit()
 
