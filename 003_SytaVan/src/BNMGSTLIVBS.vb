@@ -300,7 +300,7 @@ Public Class BNMGSTLIVBS
         End Try
     End Function
 
-    Private Function findCodInGrindAndWrite(ByVal rowIndex As Integer,
+    Private Function findCodInGridAndWrite(ByVal rowIndex As Integer,
                                             ByVal codArt As String,
                                              ByVal oSheetFoglio As Excel.Worksheet,
                                             ByVal updateDB As Boolean,
@@ -496,7 +496,7 @@ Public Class BNMGSTLIVBS
                     ' The grid code is the sigla followed by the supplier code, uppercased. Sigla
                     ' "AB" and code "123" give "AB123".
                     Dim cod_work As String = UCase(sigla & strCampo)
-                    If findCodInGrindAndWrite(index, cod_work, oSheet, update_descr, oIn, oApp) Then
+                    If findCodInGridAndWrite(index, cod_work, oSheet, update_descr, oIn, oApp) Then
                         read_row = read_row + 1
                     Else
                         ' counter only increases while messages are still shown. After every tenth
